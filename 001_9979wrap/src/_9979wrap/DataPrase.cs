@@ -438,7 +438,7 @@ namespace _9979wrap
                 m_buffer.Clear();
                 return false;
             }
-            if (flagIndex != 0 && flagIndex > 1)
+            if (flagIndex > 0)
             {
                 m_buffer.RemoveRange(0, flagIndex);
                 if (m_buffer.Count < 2)

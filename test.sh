@@ -1,0 +1,6 @@
+#!/bin/sh
+# Builds every part and runs all tests.
+set -e
+cd "$(dirname "$0")"
+dotnet build Meter.slnx
+dotnet test tests/Wrap.Tests
