@@ -4,3 +4,4 @@ set -e
 cd "$(dirname "$0")"
 dotnet build Meter.slnx
 dotnet test tests/Wrap.Tests
+dotnet test tests/Multimeter.Tests

@@ -76,10 +76,8 @@ namespace Multimeter
 
         private static void ActivateOtherWindow()
         {
-            // The window is created only to read its title. FindWindow then looks for a top-level
-            // window with exactly that title, so both copies must use the same title.
-            var window = new MainWindow();
-            var title = window.Title;
+            // FindWindow looks for a top-level window with exactly the main window's title.
+            var title = Current.Windows.OfType<MainWindow>().First().Title;
             var other = FindWindow(null, title);
             if (other != IntPtr.Zero)
             {

@@ -712,7 +712,8 @@ namespace Multimeter
 
             // Sample times are offsets in seconds from the group's start time. A start of 10:00:00
             // with an offset of 75 gives 10:01:15.
-            DateTime dtStart = DateTime.Parse(dataHead.dataLogerHead.StartTime);//开始时间
+            // StartTime reads "yy-MM-dd HH:mm:ss" whatever the system culture.
+            DateTime dtStart = DateTime.ParseExact(dataHead.dataLogerHead.StartTime, "yy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture);//开始时间
             // Rows are numbered from 1 across all packets of the group, not restarted per packet.
             int index = 1;
             for (int m = 0; m < dataHead.dataLogerHead.dataLogerDatas.Count; m++)

@@ -26,6 +26,10 @@ namespace Multimeter
         /// </summary>
         DataDCAC = 0x05,
         /// <summary>
+        /// 交流+dB
+        /// </summary>
+        DataACDB = 0x06,
+        /// <summary>
         /// 非占空比\频率
         /// </summary>
         DataFreq = 0x07,

@@ -226,6 +226,34 @@ namespace Multimeter
         {
             zedControl1.ZoomOutAll(zedControl1.GraphPane);
         }
+
+        /// <summary>
+        /// Shows the record behind the nearest visible point (No, value and unit, time) in tootip
+        /// beside the pointer; away from every point the tooltip closes. Curve slot i shows
+        /// channel CurrentCurveList[i], whose records map one to one onto its points.
+        /// </summary>
+        private void ZedControl1_MouseMove(object sender, System.Windows.Forms.MouseEventArgs e)
+        {
+            CurveItem curve;
+            int iPt;
+            if (zedControl1.GraphPane.FindNearestPoint(new PointF(e.X, e.Y), out curve, out iPt) && curve.IsVisible
+                && zedControl1.GraphPane.CurveList.IndexOf(curve) < CurrentCurveList.Count)
+            {
+                ListData data = ObsSubColect[CurrentCurveList[zedControl1.GraphPane.CurveList.IndexOf(curve)]][iPt];
+                tootip.Content = "No.:" + data.No + "\r\n" + data.Value + " " + data.Unit + "\r\n" + data.Time;
+                // Mouse coordinates are device pixels; the offsets are in WPF units.
+                double factor = this.GetDpiFactor();
+                tootip.PlacementTarget = wfHost;
+                tootip.Placement = System.Windows.Controls.Primitives.PlacementMode.Relative;
+                tootip.HorizontalOffset = (e.X + 16) * factor;
+                tootip.VerticalOffset = (e.Y + 16) * factor;
+                tootip.IsOpen = true;
+            }
+            else
+            {
+                tootip.IsOpen = false;
+            }
+        }
         /// <summary>
         /// The axis is chosen by how many curves are already shown, not by which box was ticked.
         /// The first shown curve uses YAxis, the second Y2Axis, and the third YAxisList[1].

@@ -345,6 +345,38 @@ namespace Multimeter
                     break;
                 // Frequency mode never writes lblGlobalSybol, so the text from the previous sample
                 // stays in place.
+                // AC+dB: the AC reading is the main value, the dB level the first secondary row.
+                case MeterDataType.DataACDB:
+                    if (meterData.IsHOLD)
+                    {
+                        lblMainSybol.Content = "HOLD";
+                    }
+                    else
+                    {
+                        lblMainSybol.Content = "";
+                    }
+                    if (meterData.IsLO)
+                    {
+                        lblGlobalSybol.Content = "LO";
+                    }
+                    else
+                    {
+                        lblGlobalSybol.Content = "";
+                    }
+                    lblMainValue.Content = meterData.Data[0].StrValue;
+                    lblMainUnit.Content = meterData.Data[0].Unit;
+                    lblSupValue.Content = meterData.Data[1].StrValue;
+                    lblSupUnit.Content = meterData.Data[1].Unit;
+                    lblSupSybol.Content = "";
+
+                    lblSupValue2.Content = "";
+                    lblSupUnit2.Content = "";
+                    lblSupSybol2.Content = "";
+
+                    lblSupValue3.Content = "";
+                    lblSupUnit3.Content = "";
+                    lblSupSybol3.Content = "";
+                    break;
                 case MeterDataType.DataFreq:
                     // ⑦  频率
                     if (meterData.IsHOLD)

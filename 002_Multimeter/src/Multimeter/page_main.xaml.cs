@@ -1101,6 +1101,29 @@ namespace Multimeter
                     dataStr = string.Format("IsHold:{0},IsRange:{1},DCValue:{2},DCUnit:{3},ACValue:{4},ACUnit:{5},SumValue:{6},SumUnit:{7},Time:{8},IsPm:{9},IsMDY:{10}",
                          dataDCAC.IsHOLD, dataDCAC.IsRANGE, dataDCAC.StrDCValue, dataDCAC.DCUnit, dataDCAC.StrACValue, dataDCAC.ACUnit, dataDCAC.StrSumValue, dataDCAC.SumUnit, dataDCAC.Time, dataDCAC.Is24Hour, dataDCAC.IsMDY);
                     break;
+                case 6://DataACDB data
+                    _9979wrap.DataACDB dataACDB = (_9979wrap.DataACDB)data;
+                    meterData.DataCount = 2;
+                    meterData.Type = dataACDB.Type;
+                    meterData.MeasType = dataACDB.MeasType;
+                    meterData.IsHOLD = dataACDB.IsHOLD;
+                    meterData.IsRANGE = dataACDB.IsRANGE;
+                    meterData.IsLO = dataACDB.IsLO;
+
+                    // Order: AC, dB. The record has no dB text, so it is formatted here.
+                    DetailData detailData1_____ = new DetailData();
+                    detailData1_____.Value = dataACDB.ACValue;
+                    detailData1_____.StrValue = dataACDB.StrACValue;
+                    detailData1_____.Unit = dataACDB.ACUnit;
+                    meterData.Data.Add(detailData1_____);
+                    DetailData detailData2_____ = new DetailData();
+                    detailData2_____.Value = dataACDB.DBValue;
+                    detailData2_____.StrValue = dataACDB.DBValue.ToString("F2");
+                    detailData2_____.Unit = dataACDB.DBUnit;
+                    meterData.Data.Add(detailData2_____);
+                    dataStr = string.Format("IsHold:{0},IsRange:{1},ACValue:{2},ACUnit:{3},DBValue:{4},DBUnit:{5}",
+                         dataACDB.IsHOLD, dataACDB.IsRANGE, dataACDB.StrACValue, dataACDB.ACUnit, dataACDB.DBValue, dataACDB.DBUnit);
+                    break;
                 case 7://DataFreq data
                     _9979wrap.DataFreq dataFreq = (_9979wrap.DataFreq)data;
                     meterData.DataCount = 3;
