@@ -159,6 +159,7 @@ namespace Multimeter
             InitZedGraph(zedControl1);
             zedControl1.Paint += ZedControl1_Paint;
             zedControl1.MouseMove += ZedControl1_MouseMove;
+            zedControl1.MouseLeave += (s, e) => tootip.IsOpen = false;
 
             ContextMenu ctxMenu = new ContextMenu();
             ctxMenu.MenuItems.Add(FindResource("menuRestoreScale").ToString());

@@ -16,6 +16,9 @@ namespace Multimeter
        public Setting()
         {
             InitializeComponent();
+            // Filled before the window is loaded, so TextBox_TextChanged does not cross-check a
+            // pair while its other box is still empty.
+            Window_Loaded(this, null);
         }
 
         private void lblTile_MouseDown_1(object sender, MouseButtonEventArgs e)

@@ -343,8 +343,6 @@ namespace Multimeter
 
 
                     break;
-                // Frequency mode never writes lblGlobalSybol, so the text from the previous sample
-                // stays in place.
                 // AC+dB: the AC reading is the main value, the dB level the first secondary row.
                 case MeterDataType.DataACDB:
                     if (meterData.IsHOLD)
@@ -377,6 +375,8 @@ namespace Multimeter
                     lblSupUnit3.Content = "";
                     lblSupSybol3.Content = "";
                     break;
+                // Frequency mode never writes lblGlobalSybol, so the text from the previous sample
+                // stays in place.
                 case MeterDataType.DataFreq:
                     // ⑦  频率
                     if (meterData.IsHOLD)
