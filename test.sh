@@ -5,3 +5,4 @@ cd "$(dirname "$0")"
 dotnet build Meter.slnx
 dotnet test tests/Wrap.Tests
 dotnet test tests/Multimeter.Tests
+sh tests/KEMultimeter.Tests/run.sh

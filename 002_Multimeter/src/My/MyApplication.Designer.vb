@@ -4,5 +4,9 @@ Namespace My
 
         Public Sub New()
         End Sub
+
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.Project1.MainForm
+        End Sub
     End Class
 End Namespace
