@@ -3,6 +3,6 @@
 set -e
 cd "$(dirname "$0")"
 dotnet build Meter.slnx
-dotnet test tests/Wrap.Tests
-dotnet test tests/Multimeter.Tests
+dotnet test --no-build tests/Wrap.Tests
+dotnet test --no-build tests/Multimeter.Tests
 sh tests/KEMultimeter.Tests/run.sh

@@ -1,10 +1,11 @@
 #!/bin/sh
 # Starts the KE Multimeter (Visual Basic WinForms) under Mono, building it first if needed.
 # Needs a display (under Xvfb: xvfb-run -a sh 002_Multimeter/ke.sh). For a serial port, start the
-# device stand-in first (stubs/KEDevice/start.sh): MSCOMM_PORT then defaults to its pty.
+# device stand-in first (stubs/KEDevice/start.sh): MSCOMM_PORT then defaults to its pty ($KE_PORT).
 cd "$(dirname "$0")" || exit 1
 . ./ke-locale.sh
 exe=src/bin/Debug/net48/App.exe
 [ -f "$exe" ] || dotnet build src/App.vbproj || exit 1
-if [ -z "$MSCOMM_PORT" ] && [ -e /tmp/ke-port ]; then export MSCOMM_PORT=/tmp/ke-port; fi
+port=${KE_PORT:-/tmp/ke-port}
+if [ -z "$MSCOMM_PORT" ] && [ -e "$port" ]; then export MSCOMM_PORT=$port; fi
 exec mono "$exe" "$@"
