@@ -6,6 +6,13 @@ Imports Project1
 <Collection("KE")>
 Public Class Jobs
     Private Shared ReadOnly Unit() As Integer = {256, 0, 256, 0, 256, 0, 256, 0}
+    ' The device stand-in's own gains, which its calibration bytes start equal to.
+    Private Shared ReadOnly Gains() As Integer = {2255, -1, 301, 0, 2563, -1, 256, 0}
+
+    ' The form's coefficients, in the order B_Save writes them.
+    Private Shared Function Coefficients() As Integer()
+        Return Run(Function() New Integer() {M.VHStg, M.VHOff, M.VLStg, M.VLOff, M.IHStg, M.IHOff, M.ILStg, M.ILOff})
+    End Function
 
     Public Sub New(ByVal rig As Rig)
         Reset()
@@ -98,7 +105,7 @@ Public Class Jobs
     Public Sub SaveWritesWhatLoadReads()
         ' Every byte value 0..255 stands in the records, high and low.
         Dim record As Func(Of Integer, Integer()) = Function(r) {r * 257 Mod 65536, (r * 257 + 1) Mod 65536, 65535 - r, r}
-        NextFile = Kui("all.kui", {2255, -1, 301, 0, 2563, -1, 256, 0}, record)
+        NextFile = Kui("all.kui", Gains, record)
         Click(M.B_Load)
         Dim source As String = NextFile
         NextFile = Path.Combine(Dir, "saved.kui")
@@ -118,10 +125,8 @@ Public Class Jobs
         Using dev As New Device()
             SelectPort()
             Click(M.B_Connect)
-            Run(Sub()
-                    Assert.Equal("Disconnect", M.B_Connect.Text)
-                    Assert.Equal({2255, -1, 301, 0, 2563, -1, 256, 0}, {M.VHStg, M.VHOff, M.VLStg, M.VLOff, M.IHStg, M.IHOff, M.ILStg, M.ILOff})
-                End Sub)
+            Assert.Equal("Disconnect", Run(Function() M.B_Connect.Text))
+            Assert.Equal(Gains, Coefficients())
             Click(M.B_Calibrate)
             Dim kal As Kalibrierung = Run(Function() Application.OpenForms.OfType(Of Kalibrierung).First)
             Assert.Contains("VHStg=2255, VHOff=-1", Run(Function() kal.T_Hinweis.Text))
@@ -164,11 +169,11 @@ Public Class Jobs
             Assert.Equal("Ja - übertragen!", Run(Function() kal.B_OK.Text))
             Click(kal.B_OK)
             Assert.Equal({"Übertragung erfolgreich."}, Run(Function() Messages.ToArray))
-            Dim written() As Integer = Run(Function() New Integer() {M.VHStg, M.VHOff, M.VLStg, M.VLOff, M.IHStg, M.IHOff, M.ILStg, M.ILOff})
-            Assert.NotEqual({2255, -1, 301, 0, 2563, -1, 256, 0}, written)
+            Dim written() As Integer = Coefficients()
+            Assert.NotEqual(Gains, written)
             Click(M.B_Connect)
             Click(M.B_Connect)
-            Assert.Equal(written, Run(Function() New Integer() {M.VHStg, M.VHOff, M.VLStg, M.VLOff, M.IHStg, M.IHOff, M.ILStg, M.ILOff}))
+            Assert.Equal(written, Coefficients())
             Click(M.B_Connect)
         End Using
     End Sub
