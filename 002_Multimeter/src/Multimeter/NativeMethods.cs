@@ -74,60 +74,9 @@ namespace Multimeter
     }
 
     /// <summary>
-    /// Window message codes, as MessageHandler receives them (the usual WM_ names without the
-    /// prefix).
+    /// Window message codes, as MessageHandler receives them.
     /// </summary>
     public enum WM : uint
     {
-        NULL = 0x0000,
-        CREATE = 0x0001,
-        DESTROY = 0x0002,
-        MOVE = 0x0003,
-        SIZE = 0x0005,
-        ACTIVATE = 0x0006,
-        SETFOCUS = 0x0007,
-        KILLFOCUS = 0x0008,
-        ENABLE = 0x000A,
-        SETTEXT = 0x000C,
-        GETTEXT = 0x000D,
-        PAINT = 0x000F,
-        CLOSE = 0x0010,
-        QUIT = 0x0012,
-        ERASEBKGND = 0x0014,
-        SHOWWINDOW = 0x0018,
-        ACTIVATEAPP = 0x001C,
-        SETCURSOR = 0x0020,
-        MOUSEACTIVATE = 0x0021,
-        GETMINMAXINFO = 0x0024,
-        WINDOWPOSCHANGING = 0x0046,
-        WINDOWPOSCHANGED = 0x0047,
-        COPYDATA = 0x004A,
-        NCCREATE = 0x0081,
-        NCDESTROY = 0x0082,
-        NCCALCSIZE = 0x0083,
-        NCHITTEST = 0x0084,
-        NCPAINT = 0x0085,
-        NCACTIVATE = 0x0086,
-        KEYDOWN = 0x0100,
-        KEYUP = 0x0101,
-        CHAR = 0x0102,
-        SYSKEYDOWN = 0x0104,
-        SYSKEYUP = 0x0105,
-        COMMAND = 0x0111,
-        SYSCOMMAND = 0x0112,
-        TIMER = 0x0113,
-        MOUSEMOVE = 0x0200,
-        LBUTTONDOWN = 0x0201,
-        LBUTTONUP = 0x0202,
-        LBUTTONDBLCLK = 0x0203,
-        RBUTTONDOWN = 0x0204,
-        RBUTTONUP = 0x0205,
-        MOUSEWHEEL = 0x020A,
-        SIZING = 0x0214,
-        MOVING = 0x0216,
-        DEVICECHANGE = 0x0219,
-        DPICHANGED = 0x02E0,
-        USER = 0x0400,
-        APP = 0x8000,
     }
 }
