@@ -1,6 +1,6 @@
 ' Starts the KE Multimeter through its own entry point on a UI thread, answers its message boxes
-' (recording their text) and file dialogs (handing over NextFile), and runs socat pty pairs with
-' the device stand-in.
+' (recording their text), exception dialogs and file dialogs (handing over NextFile), and runs
+' socat pty pairs with the device stand-in.
 Imports System.Reflection
 Imports Project1
 
@@ -57,6 +57,10 @@ Public Module Ui
             If f.GetType.Name = "MessageBoxForm" Then
                 Messages.Add(CStr(Field(f, "msgbox_text")))
                 f.DialogResult = DialogResult.OK
+            ElseIf TypeOf f Is ThreadExceptionDialog Then
+                ' The exception dialog's Ignore.
+                Messages.Add(f.GetType.Name)
+                f.DialogResult = DialogResult.Ignore
             ElseIf f.GetType.Name = "DialogForm" AndAlso f.Visible Then
                 Dim dialog As Object = Field(f, "owner")
                 CType(Field(dialog, "fileNameComboBox"), ComboBox).Text = NextFile
@@ -99,6 +103,20 @@ Public Module Ui
 
     Public Sub Click(ByVal b As Button)
         Run(Sub() b.PerformClick())
+    End Sub
+
+    ' A mouse press on b as the message loop delivers it: down and up through the window procedure,
+    ' where an exception from the handler goes to Application.ThreadException.
+    Public Sub Press(ByVal b As Button)
+        Dim xplat As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
+        Dim msg As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.Msg")
+        Dim send As MethodInfo = xplat.GetMethod("SendMessage", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Static,
+                                                 Nothing, {GetType(IntPtr), msg, GetType(IntPtr), GetType(IntPtr)}, Nothing)
+        Run(Sub()
+                Dim at As New IntPtr(b.Height \ 2 << 16 Or b.Width \ 2)
+                send.Invoke(Nothing, {b.Handle, [Enum].ToObject(msg, &H201), New IntPtr(1), at})
+                send.Invoke(Nothing, {b.Handle, [Enum].ToObject(msg, &H202), IntPtr.Zero, at})
+            End Sub)
     End Sub
 
     Public Sub WaitFor(ByVal ok As Func(Of Boolean), ByVal what As String, Optional ByVal ms As Integer = 5000)

@@ -36,12 +36,12 @@ Public Class Jobs
         Assert.Equal("Disconnect", Run(Function() M.B_Connect.Text))
         Run(Sub() M.N_SampleRate.Value = 20)
         Click(M.B_Start)
-        WaitFor(Function() M.L_U.Text.StartsWith("6."), "U from the file")
+        WaitFor(Function() M.L_U.Text.StartsWith("6,"), "U from the file")
         Dim first As String = Run(Function() M.L_U.Text)
         WaitFor(Function() M.L_U.Text <> first, "U to move")
         Run(Sub()
                 Assert.False(M.B_Connect.Enabled)
-                Assert.Equal("1.000", M.L_I.Text)
+                Assert.Equal("1,000", M.L_I.Text)
                 Assert.Equal(CDbl(M.L_U.Text), CDbl(M.L_R.Text), 2)
                 Assert.Equal(CDbl(M.L_U.Text), CDbl(M.L_P.Text), 2)
                 For Each p As PictureBox In {M.P_U, M.P_I, M.P_R, M.P_P}
@@ -58,7 +58,7 @@ Public Class Jobs
     <Fact>
     Public Sub SampleRateGivesHz()
         Run(Sub() M.N_SampleRate.Value = 40)
-        Assert.Equal("25.00", Run(Function() M.L_Freq.Text))
+        Assert.Equal("25,00", Run(Function() M.L_Freq.Text))
         Run(Sub() M.N_SampleRate.Value = 100)
     End Sub
 
@@ -73,7 +73,7 @@ Public Class Jobs
                 M.N_SampleRate.Value = 20
             End Sub)
         Click(M.B_Start)
-        WaitFor(Function() M.L_U.Text = "7.50", "the average of 5 V and 10 V")
+        WaitFor(Function() M.L_U.Text = "7,50", "the average of 5 V and 10 V")
         Click(M.B_Start)
         Run(Sub()
                 Dim uh() As UShort = CType(Field(M, "UH"), UShort())
@@ -93,10 +93,10 @@ Public Class Jobs
         Click(M.B_Load)
         Run(Sub()
                 Assert.Equal({512, 2, 256, 0}, {M.VHStg, M.VHOff, M.VLStg, M.VLOff})
-                Assert.Equal("49.91", M.L_U.Text)
-                Assert.Equal("0.500", M.L_I.Text)
-                Assert.Equal("99.820", M.L_R.Text)
-                Assert.Equal("24.955", M.L_P.Text)
+                Assert.Equal("49,91", M.L_U.Text)
+                Assert.Equal("0,500", M.L_I.Text)
+                Assert.Equal("99,820", M.L_R.Text)
+                Assert.Equal("24,955", M.L_P.Text)
             End Sub)
         Assert.Empty(Messages)
     End Sub
@@ -132,7 +132,7 @@ Public Class Jobs
             Assert.Contains("VHStg=2255, VHOff=-1", Run(Function() kal.T_Hinweis.Text))
             Click(kal.B_Abbruch)
             Click(M.B_Start)
-            WaitFor(Function() M.L_U.Text = "5.00" AndAlso M.L_I.Text = "0.100", "5 V and 0.1 A from the device")
+            WaitFor(Function() M.L_U.Text = "5,00" AndAlso M.L_I.Text = "0,100", "5 V and 0.1 A from the device")
             dev.Send("U 8")
             WaitFor(Function() Math.Abs(CDbl(M.L_U.Text) - 8) < 0.05, "8 V from the device")
             Click(M.B_Start)
@@ -148,7 +148,7 @@ Public Class Jobs
         ' Device values and what a reference meter reads (V, V, V, mA, mA, A). The voltage stays
         ' below 11 V, where the first byte of a packet still in flight at a stop is the stop's 0.
         Dim settings() As String = {"U 0.3", "U 5", "U 10", "I 0.015", "I 0.4", "I 4"}
-        Dim readings() As String = {"0.35", "5.15", "10.25", "16", "410", "4.1"}
+        Dim readings() As String = {"0,35", "5,15", "10,25", "16", "410", "4,1"}
         Using dev As New Device()
             SelectPort()
             Click(M.B_Connect)
@@ -157,6 +157,14 @@ Public Class Jobs
             For k As Integer = 0 To 5
                 Dim reading As String = If(k > 0, readings(k - 1), "")
                 dev.Send(settings(k))
+                If k = 1 Then
+                    ' A non-numeric entry: the exception dialog, then the same step again.
+                    Run(Sub() kal.T_Input.Text = "abc")
+                    Press(kal.B_OK)
+                    Assert.Equal({"ThreadExceptionDialog"}, Run(Function() Messages.ToArray))
+                    Assert.Equal(2, CInt(Run(Function() kal.status)))
+                    Run(Sub() Messages.Clear())
+                End If
                 If k > 0 Then Run(Sub() kal.T_Input.Text = reading)
                 Click(kal.B_OK)
                 Thread.Sleep(3000)
@@ -226,9 +234,9 @@ Public Class Rules
                 Return {M.L_U.Text, M.L_I.Text, M.L_R.Text, M.L_P.Text}
             End Function
         ' Above 5.5 V and 0.45 A the high ranges count; at the thresholds the low ones.
-        Assert.Equal({"6.00", "0.500", "12.000", "3.000"}, Run(Function() show({1200, 600, 1000, 800})))
-        Assert.Equal({"5.00", "0.400", "12.500", "2.000"}, Run(Function() show({1100, 1000, 900, 800})))
-        Assert.Equal({"6.00", "0.000", "0.000", "0.000"}, Run(Function() show({1200, 0, 0, 0})))
+        Assert.Equal({"6,00", "0,500", "12,000", "3,000"}, Run(Function() show({1200, 600, 1000, 800})))
+        Assert.Equal({"5,00", "0,400", "12,500", "2,000"}, Run(Function() show({1100, 1000, 900, 800})))
+        Assert.Equal({"6,00", "0,000", "0,000", "0,000"}, Run(Function() show({1200, 0, 0, 0})))
     End Sub
 
     <Fact>
@@ -238,7 +246,7 @@ Public Class Rules
                                          FieldOf(kal, "X").SetValue(kal, New Double() {100, 1000, 100, 500, 100, 900, 100, 1100})
                                          FieldOf(kal, "Y").SetValue(kal, New Double() {0.51, 5.01, 5.01, 25.01, 0.051, 0.451, 0.451, 0})
                                          kal.status = 12
-                                         kal.T_Input.Text = "5.451"
+                                         kal.T_Input.Text = "5,451"
                                          CallPrivate(kal, "B_OK_Click", Nothing, EventArgs.Empty)
                                          Return kal.T_Hinweis.Text
                                      End Using

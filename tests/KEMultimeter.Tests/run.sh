@@ -1,5 +1,5 @@
 #!/bin/sh
-# Builds and runs the KE Multimeter's tests under Mono and Xvfb, in the Windows-1252 locale. They
+# Builds and runs the KE Multimeter's tests under Mono and Xvfb, in the German Windows-1252 locale. They
 # start the program, socat pty pairs and the device stand-in themselves. Exits non-zero on failure.
 cd "$(dirname "$0")" || exit 1
 . ../../002_Multimeter/ke-locale.sh
