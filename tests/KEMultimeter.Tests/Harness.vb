@@ -215,3 +215,38 @@ Public Class Device
         MyBase.Dispose()
     End Sub
 End Class
+
+' A pair whose device end answers each two-byte command with the next byte of a script, and
+' records the commands as "first,second".
+Public Class Scripted
+    Inherits Pair
+    Private ReadOnly Seen As New List(Of String)
+
+    Public Sub New(ByVal answers() As Byte)
+        Dim device As New Thread(
+            Sub()
+                Try
+                    Using input As New FileStream(Dev, FileMode.Open, FileAccess.Read, FileShare.ReadWrite),
+                          output As New FileStream(Dev, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
+                        For Each answer As Byte In answers
+                            Dim cmd(1) As Byte
+                            If input.Read(cmd, 0, 2) = 1 Then input.Read(cmd, 1, 1)
+                            SyncLock Seen
+                                Seen.Add(cmd(0) & "," & cmd(1))
+                            End SyncLock
+                            output.WriteByte(answer)
+                            output.Flush()
+                        Next
+                    End Using
+                Catch ex As IOException
+                End Try
+            End Sub) With {.IsBackground = True}
+        device.Start()
+    End Sub
+
+    Public Function Commands() As String()
+        SyncLock Seen
+            Return Seen.ToArray
+        End SyncLock
+    End Function
+End Class

@@ -257,39 +257,26 @@ Public Class Rules
         Assert.Contains("Neu: ILStg=256, ILOff=2", text)
     End Sub
 
+    ' The form's coefficients in the order VL, VH, IL, IH, as Connect reads them from the device.
+    Private Shared Function Read() As Integer()
+        Return Run(Function() New Integer() {M.VLStg, M.VLOff, M.VHStg, M.VHOff, M.ILStg, M.ILOff, M.IHStg, M.IHOff})
+    End Function
+
     <Fact>
     Public Sub ReadAndWriteFrameAddressesAndData()
         ' Plays the device: records each command and answers from the script.
         Dim answers() As Byte = {2, 200, 0, 9, 150, 5, 1, 129, 3, 12, 255, 2, 129, 5, 7}
-        Dim seen As New List(Of String)
-        Using pair As New Pair()
-            Dim device As New Thread(
-                Sub()
-                    Try
-                        Using input As New FileStream(pair.Dev, FileMode.Open, FileAccess.Read, FileShare.ReadWrite),
-                              output As New FileStream(pair.Dev, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
-                            For Each answer As Byte In answers
-                                Dim cmd(1) As Byte
-                                If input.Read(cmd, 0, 2) = 1 Then input.Read(cmd, 1, 1)
-                                SyncLock seen
-                                    seen.Add(cmd(0) & "," & cmd(1))
-                                End SyncLock
-                                output.WriteByte(answer)
-                                output.Flush()
-                            Next
-                        End Using
-                    Catch ex As IOException
-                    End Try
-                End Sub) With {.IsBackground = True}
-            device.Start()
+        Dim seen() As String
+        Using pair As New Scripted(answers)
             SelectPort()
             Click(M.B_Connect)
             ' Bytes in the order VL, VH, IL, IH: slope high, low, then offset + 1.
-            Assert.Equal({712, -1, 2454, 4, 385, 2, 3327, 1}, Run(Function() New Integer() {M.VLStg, M.VLOff, M.VHStg, M.VHOff, M.ILStg, M.ILOff, M.IHStg, M.IHOff}))
+            Assert.Equal({712, -1, 2454, 4, 385, 2, 3327, 1}, Read())
             Assert.Equal(129, CInt(Run(Function() CallPrivate(M, "ReadFromPIC", CByte(200)))))
             Assert.True(Run(Function() M.WriteToPIC(2, 5)))
             Assert.False(Run(Function() M.WriteToPIC(2, 200)))
             Click(M.B_Connect)
+            seen = pair.Commands
         End Using
         Dim expected As New List(Of String)
         For adr As Integer = 32 To 43
@@ -298,5 +285,30 @@ Public Class Rules
         expected.AddRange({"33,200", "68,133", "69,200"})
         Assert.Equal(expected, seen)
         Assert.Empty(Messages)
+    End Sub
+
+    <Fact>
+    Public Sub WizardTransferThatFailsLeavesTheCoefficientsTheDeviceHolds()
+        ' The 12 calibration bytes, then an answer of 7 to each write, which echoes none of them.
+        Dim answers() As Byte = {2, 200, 0, 9, 150, 5, 1, 129, 3, 12, 255, 2, 7, 7, 7, 7, 7, 7, 7, 7, 7, 7, 7, 7}
+        Using pair As New Scripted(answers)
+            SelectPort()
+            Click(M.B_Connect)
+            ' First an offset whose byte (offset + 1) would be below 0: nothing is written. Then
+            ' writes that fail.
+            For Each ihOff As Integer In {-98, 0}
+                Run(Sub()
+                        Using kal As New Kalibrierung()
+                            FieldOf(kal, "IHOff").SetValue(kal, ihOff)
+                            kal.status = 13
+                            CallPrivate(kal, "B_OK_Click", Nothing, EventArgs.Empty)
+                        End Using
+                    End Sub)
+                Assert.Equal("Es traten Fehler bei der Übertragung an den PIC auf.", Run(Function() Messages.Last))
+                Assert.Equal({712, -1, 2454, 4, 385, 2, 3327, 1}, Read())
+            Next
+            Assert.Equal(24, pair.Commands.Length)
+            Click(M.B_Connect)
+        End Using
     End Sub
 End Class

@@ -205,43 +205,51 @@ Public Class Kalibrierung
                 ' nicht auf den neuen Kalibrierkoeffizienten gesetzt werden. Damit die abgelesenen Messwerte
                 ' dem Koeffizienten noch zugeordnet werden könnnen bzw. überprüft werden können.
                 ' Wird aber die Übertragung erfolgreich abgeschlossen, so gelten die neuen Koeffizienten.
-                MainForm.VHStg = VHStg
-                MainForm.VHOff = VHOff
-                MainForm.VLStg = VLStg
-                MainForm.VLOff = VLOff
-                MainForm.IHStg = IHStg
-                MainForm.IHOff = IHOff
-                MainForm.ILStg = ILStg
-                MainForm.ILOff = ILOff
-
                 ' PIC-Parameter zusammensetzen
-                PICPar(0) = CByte(VLStg \ 256)
-                PICPar(1) = CByte(VLStg Mod 256)
-                PICPar(2) = CByte(VLOff + 1)
-                PICPar(3) = CByte(VHStg \ 256)
-                PICPar(4) = CByte(VHStg Mod 256)
-                PICPar(5) = CByte(VHOff + 1)
-                PICPar(6) = CByte(ILStg \ 256)
-                PICPar(7) = CByte(ILStg Mod 256)
-                PICPar(8) = CByte(ILOff + 1)
-                PICPar(9) = CByte(IHStg \ 256)
-                PICPar(10) = CByte(IHStg Mod 256)
-                PICPar(11) = CByte(IHOff + 1)
+                Error_Flag = False
+                Try
+                    PICPar(0) = CByte(VLStg \ 256)
+                    PICPar(1) = CByte(VLStg Mod 256)
+                    PICPar(2) = CByte(VLOff + 1)
+                    PICPar(3) = CByte(VHStg \ 256)
+                    PICPar(4) = CByte(VHStg Mod 256)
+                    PICPar(5) = CByte(VHOff + 1)
+                    PICPar(6) = CByte(ILStg \ 256)
+                    PICPar(7) = CByte(ILStg Mod 256)
+                    PICPar(8) = CByte(ILOff + 1)
+                    PICPar(9) = CByte(IHStg \ 256)
+                    PICPar(10) = CByte(IHStg Mod 256)
+                    PICPar(11) = CByte(IHOff + 1)
+                Catch ex As OverflowException
+                    ' A slope outside 0..65535 or an offset outside -1..254 has no byte form on
+                    ' the device, so nothing is written.
+                    MsgBox("Koeffizienten außerhalb des Wertebereichs des PIC.")
+                    Error_Flag = True
+                End Try
 
                 ' PIC-Parameter übertragen
-                Error_Flag = False
                 ' The loop does not stop at the first failure: every address 0..11 is attempted
                 ' and each failed one is reported on its own.
-                For i = 0 To 11
-                    Flag = MainForm.WriteToPIC(i, PICPar(i))
-                    If Not Flag Then
-                        MsgBox("Fehler bei Übertragung von Adresse " & i.ToString)
-                        Error_Flag = True
-                    End If
-                Next
+                If Not Error_Flag Then
+                    For i = 0 To 11
+                        Flag = MainForm.WriteToPIC(i, PICPar(i))
+                        If Not Flag Then
+                            MsgBox("Fehler bei Übertragung von Adresse " & i.ToString)
+                            Error_Flag = True
+                        End If
+                    Next
+                End If
                 If Error_Flag Then
                     MsgBox("Es traten Fehler bei der Übertragung an den PIC auf.")
                 Else
+                    MainForm.VHStg = VHStg
+                    MainForm.VHOff = VHOff
+                    MainForm.VLStg = VLStg
+                    MainForm.VLOff = VLOff
+                    MainForm.IHStg = IHStg
+                    MainForm.IHOff = IHOff
+                    MainForm.ILStg = ILStg
+                    MainForm.ILOff = ILOff
                     MsgBox("Übertragung erfolgreich.")
                 End If
 

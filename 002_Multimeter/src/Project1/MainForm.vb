@@ -830,6 +830,7 @@ Public Class MainForm
                 reax = liy : reay = y
             Next
         End Using
+        If P_U.Image IsNot Nothing Then P_U.Image.Dispose()
         P_U.Image = bmp_U
 
         ' Draw I
@@ -847,6 +848,7 @@ Public Class MainForm
                 reax = liy : reay = y
             Next
         End Using
+        If P_I.Image IsNot Nothing Then P_I.Image.Dispose()
         P_I.Image = bmp_I
 
         ' Draw R
@@ -864,6 +866,7 @@ Public Class MainForm
                 reax = liy : reay = y
             Next
         End Using
+        If P_R.Image IsNot Nothing Then P_R.Image.Dispose()
         P_R.Image = bmp_R
 
         ' Draw P
@@ -881,7 +884,10 @@ Public Class MainForm
                 reax = liy : reay = y
             Next
         End Using
+        If P_P.Image IsNot Nothing Then P_P.Image.Dispose()
         P_P.Image = bmp_P
+        pen_main.Dispose()
+        pen_mark.Dispose()
     End Sub
 
     Private Sub FillCalibrate()
@@ -940,7 +946,10 @@ Public Class MainForm
                 reax = liy : reay = y
             Next
         End Using
+        If Kalibrierung.P_Cal.Image IsNot Nothing Then Kalibrierung.P_Cal.Image.Dispose()
         Kalibrierung.P_Cal.Image = bmp_cal
+        pen_main.Dispose()
+        pen_mark.Dispose()
     End Sub
 
     ''' <summary>
