@@ -69,6 +69,19 @@ public class ExportTests : IDisposable
         string[] lines = File.ReadAllLines(path, Encoding.UTF8);
         Assert.Equal(string.Join("\t", Header), lines[0]);
         Assert.Equal(Expected(), lines.Skip(1).Select(l => l.Split('\t')).ToArray());
+
+        // Read back: the empty Flag and the values holding a space stay in their columns.
+        DataTable back = TxtHelper.txt2dt(path, 1, Table(new List<ListData>()));
+        Assert.Equal(Expected(), back.Rows.Cast<DataRow>().Select(r => r.ItemArray.Cast<string>().ToArray()).ToArray());
+    }
+
+    [Fact]
+    public void Csv2dt_ClosesTheFileWhenALineHasMoreFieldsThanColumns()
+    {
+        string path = Path.Combine(dir, "long.csv");
+        File.WriteAllText(path, "No,Flag,Value,Unit,Time\n1,,2,V,now,extra\n");
+        Assert.ThrowsAny<Exception>(() => CsvHelper.csv2dt(path, 1, Table(new List<ListData>())));
+        using (new FileStream(path, FileMode.Open, FileAccess.ReadWrite, FileShare.None)) { }
     }
 
     [Fact]

@@ -80,8 +80,10 @@ namespace Multimeter
                                     RegistryKey rk5 = rk4.OpenSubKey(s2);
                                     RegistryKey rk6 = rk5.OpenSubKey("Device Parameters");
                                     // Each instance key under a matching device adds one name, so
-                                    // several recorded instances give several entries.
-                                    comports.Add((string)rk6.GetValue("PortName"));
+                                    // several recorded instances give several entries. An instance
+                                    // without Device Parameters is passed over.
+                                    if (rk6 != null)
+                                        comports.Add((string)rk6.GetValue("PortName"));
                                 }
                             }
                         }

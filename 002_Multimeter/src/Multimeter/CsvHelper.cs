@@ -18,27 +18,29 @@ namespace Multimeter
             {
                 string strLine = "";
                 Encoding encoding = System.Text.Encoding.Default;
-                StreamWriter sw = new StreamWriter(strFilePath, false, Encoding.Unicode);
-                for (int i = 0; i < dt.Columns.Count; i++)
+                using (StreamWriter sw = new StreamWriter(strFilePath, false, Encoding.Unicode))
                 {
-                    if (i > 0)
-                        strLine += ("\t");
-                    strLine += (dt.Columns[i].ToString());
-                }
-                sw.WriteLine(strLine);
-
-                for (int i = 0; i < dt.Rows.Count; i++)
-                {
-                    strLine = "";
-                    for (int j = 0; j < dt.Columns.Count; j++)
+                    for (int i = 0; i < dt.Columns.Count; i++)
                     {
-                        if (j > 0)
+                        if (i > 0)
                             strLine += ("\t");
-                        strLine += (dt.Rows[i][j].ToString());
+                        strLine += (dt.Columns[i].ToString());
                     }
                     sw.WriteLine(strLine);
+
+                    for (int i = 0; i < dt.Rows.Count; i++)
+                    {
+                        strLine = "";
+                        for (int j = 0; j < dt.Columns.Count; j++)
+                        {
+                            if (j > 0)
+                                strLine += ("\t");
+                            strLine += (dt.Rows[i][j].ToString());
+                        }
+                        sw.WriteLine(strLine);
+                    }
+                    sw.Close();
                 }
-                sw.Close();
                 return true;
             }
             catch
@@ -49,26 +51,28 @@ namespace Multimeter
         /// <summary>
         /// Skips the first n lines and splits each remaining line on commas, without quote
         /// handling. Rows are appended to dt, which is also returned. A line with more fields than
-        /// dt has columns throws.
+        /// dt has columns throws, and the file is closed.
         /// </summary>
         public static DataTable csv2dt(string filePath, int n, DataTable dt)
         {
-            StreamReader reader = new StreamReader(filePath, System.Text.Encoding.UTF8, false);
-            int i = 0;
-            reader.Peek();
-            while (reader.Peek() > 0)
+            using (StreamReader reader = new StreamReader(filePath, System.Text.Encoding.UTF8, false))
             {
-                i = i + 1;
-                string str = reader.ReadLine();
-                if (i >= n + 1)
+                int i = 0;
+                reader.Peek();
+                while (reader.Peek() > 0)
                 {
-                    string[] data = str.Split(',');
-                    DataRow dr = dt.NewRow();
-                    dr.ItemArray = data;
-                    dt.Rows.Add(dr);
+                    i = i + 1;
+                    string str = reader.ReadLine();
+                    if (i >= n + 1)
+                    {
+                        string[] data = str.Split(',');
+                        DataRow dr = dt.NewRow();
+                        dr.ItemArray = data;
+                        dt.Rows.Add(dr);
+                    }
                 }
+                reader.Close();
             }
-            reader.Close();
             return dt;
         }
     }

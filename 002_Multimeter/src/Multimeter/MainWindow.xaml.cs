@@ -662,7 +662,9 @@ namespace Multimeter
                     if (valuesflag)
                     {
                         // Every line after the header is read as No, Flag, Value, Unit, Time in
-                        // that order, and needs at least five fields.
+                        // that order. A blank or short line holds no reading and is skipped.
+                        if (arr.Length < 5)
+                            continue;
                         ListData item = new ListData()
                         {
                             No = arr[0],

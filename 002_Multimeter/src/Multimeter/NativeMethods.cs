@@ -15,7 +15,7 @@ namespace Multimeter
         //  __in   LPCWSTR lpCmdLine,
         //  __out  int *pNumArgs
         //);
-        [DllImport("shell32.dll", EntryPoint = "CommandLineToArgvW", CharSet = CharSet.Unicode)]
+        [DllImport("shell32.dll", EntryPoint = "CommandLineToArgvW", CharSet = CharSet.Unicode, SetLastError = true)]
         static extern private IntPtr _CommandLineToArgvW(
             [MarshalAs(UnmanagedType.LPWStr)]
                 string cmdLine,

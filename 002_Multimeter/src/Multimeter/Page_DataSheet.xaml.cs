@@ -442,7 +442,7 @@ namespace Multimeter
 
             if (zedControl1.GraphPane.YAxisList.Count != 1)
             {
-                rightMargins = zedControl1.GraphPane.YAxisList[1].CalcSpace(zedControl1.CreateGraphics(), zedControl1.GraphPane, zedControl1.GraphPane.CalcScaleFactor(), out rightMargins);
+                rightMargins = zedControl1.GraphPane.YAxisList[1].CalcSpace(e.Graphics, zedControl1.GraphPane, zedControl1.GraphPane.CalcScaleFactor(), out rightMargins);
                 rightMargins2 = zedControl1.GraphPane.Y2AxisList[0].CalcSpace(e.Graphics, zedControl1.GraphPane, zedControl1.GraphPane.CalcScaleFactor(), out rightMargins2);
             }
             // The margins in pixels are turned into fractions of the pane width. A 60 px axis on a
@@ -451,16 +451,18 @@ namespace Multimeter
             double posX2 = rightMargins / zedControl1.GraphPane.Rect.Width;
             double posX3 = rightMargins2 / zedControl1.GraphPane.Rect.Width;
             float TagWidth = 0;
+            Font tagFont = new Font("Arial", 12 * factor);
             if (zedControl1.GraphPane.CurveList[2].IsVisible)
             {
                 // Half the caption width, as a pane fraction, shifts the slot 0 caption right so
                 // it does not overlap the slot 2 caption drawn near the left axis.
-                TagWidth += e.Graphics.MeasureString(zedControl1.GraphPane.CurveList[2].Tag.ToString(), new Font("Arial", 12 * factor)).Width / (zedControl1.GraphPane.Rect.Width * 2);
+                TagWidth += e.Graphics.MeasureString(zedControl1.GraphPane.CurveList[2].Tag.ToString(), tagFont).Width / (zedControl1.GraphPane.Rect.Width * 2);
             }
             if (zedControl1.GraphPane.CurveList[0].IsVisible)
             {
-                TagWidth += e.Graphics.MeasureString(zedControl1.GraphPane.CurveList[0].Tag.ToString(), new Font("Arial", 12 * factor)).Width / (zedControl1.GraphPane.Rect.Width * 2);
+                TagWidth += e.Graphics.MeasureString(zedControl1.GraphPane.CurveList[0].Tag.ToString(), tagFont).Width / (zedControl1.GraphPane.Rect.Width * 2);
             }
+            tagFont.Dispose();
             // The captions are rebuilt on every paint. Without this clear, each repaint would add
             // another copy.
             pane.GraphObjList.Clear();
@@ -560,6 +562,7 @@ namespace Multimeter
 
                         graphs.Dispose();
                         bitmap.Save(saveFileDialog.FileName);
+                        bitmap.Dispose();
 
 
                     }
@@ -576,7 +579,9 @@ namespace Multimeter
 
                         graphs.Dispose();
                         bitmap.Save(saveFileDialog.FileName);
+                        bitmap.Dispose();
                     }
+                    temp.Dispose();
                 }
             }
             catch (Exception ex)

@@ -140,7 +140,7 @@ namespace Multimeter
             if (double.TryParse(textNum.Text, out _num))
             {
                 _num = (float)_num > MaxNum ? MaxNum : (float)_num;
-                _num = Num < MinNum ? MinNum : Num;
+                _num = _num < MinNum ? MinNum : _num;
             }
             else
             {
@@ -165,7 +165,7 @@ namespace Multimeter
             if (double.TryParse(textNum.Text, out _num))
             {
                 _num = (float)_num > MaxNum ? MaxNum : (float)_num;
-                _num = Num < MinNum ? MinNum : Num;
+                _num = _num < MinNum ? MinNum : _num;
             }
             else
             {

@@ -33,7 +33,7 @@ namespace Multimeter
         public static DateTime ConvertStringToDateTime(string timeStamp)
         {
             // long.Parse throws on empty or non-numeric text.
-            return TimeZone.CurrentTimeZone.ToUniversalTime(new DateTime(1970, 1, 1)).AddMilliseconds((double)long.Parse(timeStamp)).ToLocalTime();
+            return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds((double)long.Parse(timeStamp)).ToLocalTime();
         }
 
         /// <summary>

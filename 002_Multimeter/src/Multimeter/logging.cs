@@ -74,27 +74,35 @@ namespace Multimeter
             // Creates the log folder before StreamWriter opens the file inside it.
             Open();
             logMutex.WaitOne();
-            if (logFilePath != string.Empty)
+            try
             {
-                // When append is false the file is replaced. Each entry gets a local-time
-                // timestamp prefix.
-                using (StreamWriter sw = new StreamWriter(logFilePath, append: append, encoding: Encoding.UTF8))
+                if (logFilePath != string.Empty)
                 {
-                    text += "\r\n";
-                    try
+                    // When append is false the file is replaced. Each entry gets a local-time
+                    // timestamp prefix.
+                    using (StreamWriter sw = new StreamWriter(logFilePath, append: append, encoding: Encoding.UTF8))
                     {
-                        if (sw != null)
+                        text += "\r\n";
+                        try
                         {
-                            sw.Write(DateTime.Now.ToString("[yyyy-MM-dd HH:mm:ss] ") + text);
+                            if (sw != null)
+                            {
+                                sw.Write(DateTime.Now.ToString("[yyyy-MM-dd HH:mm:ss] ") + text);
+                            }
                         }
-                    }
-                    catch (Exception ex)
-                    {
-                        throw new Exception(ex.Message);
+                        catch (Exception ex)
+                        {
+                            throw new Exception(ex.Message);
+                        }
                     }
                 }
             }
-            logMutex.ReleaseMutex();
+            finally
+            {
+                // Released also when the file cannot be opened or written, so later writers
+                // do not wait forever.
+                logMutex.ReleaseMutex();
+            }
         }
     }
 }

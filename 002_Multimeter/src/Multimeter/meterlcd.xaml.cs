@@ -323,10 +323,9 @@ namespace Multimeter
                     }
                     else
                     {
-                        lblGlobalSybol.Content = "";
+                        lblGlobalSybol.Content = "AC+DC";
                     }
 
-                    lblGlobalSybol.Content = "AC+DC";
                     lblMainValue.Content = meterData.Data[2].StrValue;
                     lblMainUnit.Content = meterData.Data[2].Unit;
                     lblSupValue.Content = meterData.Data[1].StrValue;
@@ -375,8 +374,8 @@ namespace Multimeter
                     lblSupUnit3.Content = "";
                     lblSupSybol3.Content = "";
                     break;
-                // Frequency mode never writes lblGlobalSybol, so the text from the previous sample
-                // stays in place.
+                // Frequency records carry no LO flag, so the global symbol is cleared of the
+                // previous mode's text.
                 case MeterDataType.DataFreq:
                     // ⑦  频率
                     if (meterData.IsHOLD)
@@ -387,6 +386,7 @@ namespace Multimeter
                     {
                         lblMainSybol.Content = "";
                     }
+                    lblGlobalSybol.Content = "";
                     lblMainValue.Content = meterData.Data[0].StrValue;
                     lblMainUnit.Content = meterData.Data[0].Unit;
                   

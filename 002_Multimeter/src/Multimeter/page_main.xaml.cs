@@ -218,6 +218,8 @@ namespace Multimeter
                             if (ObsCollect.Count == 0)
                             {
                                 samplingData.No = "1";
+                                // The legend takes the unit the LCD shows now.
+                                samplingData.Unit = meterLCD.lblMainUnit.Content.ToString();
                                 zedControl1.GraphPane.CurveList[0].Label.Text = samplingData.Unit;
                                 Console.WriteLine(samplingData.Unit);
                                 switch (samplingData.Unit)
@@ -902,16 +904,17 @@ namespace Multimeter
                     ModelHandler<Cut_ListData> modelHandleJiaju = new ModelHandler<Cut_ListData>();
                     var meter = (List<Cut_ListData>)MainWindow.ToResultModelLst(ObsCollect);
                     var contentlist = modelHandleJiaju.FillDataTable(meter);
+                    bool saved = false;
                     switch(FileSaveType)
                     {
                         case 1:
-                            NPOIHelper.ExportDTtoExcel(contentlist, null, FileSavePath);
+                            saved = NPOIHelper.ExportDTtoExcel(contentlist, null, FileSavePath);
                             break;
                         case 2:
-                            CsvHelper.dt2csv(contentlist, FileSavePath);
+                            saved = CsvHelper.dt2csv(contentlist, FileSavePath);
                             break;
                         case 3:
-                            TxtHelper.dt2txt(contentlist, FileSavePath);
+                            saved = TxtHelper.dt2txt(contentlist, FileSavePath);
                             break;
                         default:
                             break;
@@ -919,12 +922,19 @@ namespace Multimeter
                     // Restarted because the timer also feeds the live list and chart outside
                     // recordings.
                     SamplingTimer.Start();
+                    // The helpers report a file they cannot write by their result.
+                    if (!saved)
+                    {
+                        string msgExport2 = this.FindResource("msgExport2") as string;
+                        MessageBox.Show(msgExport2, "", MessageBoxButton.OK, MessageBoxImage.Hand);
+                    }
                 }
             }
             catch (Exception ex)
             {
                 // A failed save is reported. IsCanSampling is already false, so the recording ends
-                // either way.
+                // either way; the timer runs on for the live list and chart.
+                SamplingTimer.Start();
                 MessageBox.Show(ex.Message);
             }
         }
@@ -940,8 +950,6 @@ namespace Multimeter
         {
             string dataStr = "";
             MeterData meterData = new MeterData();
-            // Marks a fresh packet for SamplingTimer_Elapsed before the LCD is updated.
-            IsPrasing = true;
             switch (data.Type)
             {
                 // Type selects the packet class, and the cast throws if the two disagree. Types
@@ -1208,10 +1216,12 @@ namespace Multimeter
                 default:
                     break;
             }
-            // The LCD is updated on the UI thread without waiting.
+            // The LCD is updated on the UI thread without waiting. The fresh packet is marked for
+            // SamplingTimer_Elapsed only once the LCD shows it, since the tick samples the LCD.
             this.Dispatcher.BeginInvoke(new Action(() =>
             {
                 meterLCD.UpdateLCD(meterData);
+                IsPrasing = true;
             }));
         }
         #endregion

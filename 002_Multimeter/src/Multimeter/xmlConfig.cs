@@ -16,6 +16,11 @@ namespace Multimeter
     {
         public string strFileName;
         public XmlFiles Config;
+        /// <summary>
+        /// The Version the file held when this instance was constructed, before IniReset rewrote it;
+        /// null when there was no file.
+        /// </summary>
+        private string storedVersion;
 
         public xmlConfig()
         {
@@ -23,6 +28,14 @@ namespace Multimeter
             string appName = System.IO.Path.GetFileName(System.Reflection.Assembly.GetEntryAssembly().GetName().Name);
             // Must stay the same folder that IniReset builds and creates.
             strFileName = appDataPath + "\\" + appName + "\\Config.xml";
+
+            // IsUpdate compares with the version an earlier start left, read before IniReset
+            // writes the current one.
+            if (IsExist())
+            {
+                Config = new XmlFiles(strFileName);
+                storedVersion = ReadConfig("Version");
+            }
 
             // 预设值不足用app.config资料补充。
 
@@ -234,12 +247,15 @@ namespace Multimeter
         /// <returns></returns>
         public bool IsUpdate()
         {
-            xmlConfig cfg = new xmlConfig();
-
-            string xmlVersion = cfg.ReadConfig("Version");
+            // The version stored before this instance's IniReset wrote the current one; a new
+            // instance would read back the version that IniReset had just written.
+            string xmlVersion = storedVersion;
             string appVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString();// local version
 
-            return (appVersion.CompareTo(xmlVersion) > 0) ? true : false;
+            // Compared part by part as numbers; a missing or unreadable stored version counts as
+            // older, as the empty string did.
+            Version.TryParse(xmlVersion, out Version oldVersion);
+            return (new Version(appVersion).CompareTo(oldVersion) > 0) ? true : false;
         }
     }
 }
