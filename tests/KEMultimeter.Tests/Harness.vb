@@ -69,6 +69,11 @@ Public Module Ui
         Next
     End Sub
 
+    ' The form's coefficients, in the order B_Save writes them.
+    Public Function Coefficients() As Integer()
+        Return Run(Function() New Integer() {M.VHStg, M.VHOff, M.VLStg, M.VLOff, M.IHStg, M.IHOff, M.ILStg, M.ILOff})
+    End Function
+
     ' Each test starts with "File" selected and no message seen.
     Public Sub Reset()
         Run(Sub()

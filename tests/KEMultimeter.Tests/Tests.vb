@@ -9,11 +9,6 @@ Public Class Jobs
     ' The device stand-in's own gains, which its calibration bytes start equal to.
     Private Shared ReadOnly Gains() As Integer = {2255, -1, 301, 0, 2563, -1, 256, 0}
 
-    ' The form's coefficients, in the order B_Save writes them.
-    Private Shared Function Coefficients() As Integer()
-        Return Run(Function() New Integer() {M.VHStg, M.VHOff, M.VLStg, M.VLOff, M.IHStg, M.IHOff, M.ILStg, M.ILOff})
-    End Function
-
     Public Sub New(ByVal rig As Rig)
         Reset()
     End Sub
@@ -257,11 +252,6 @@ Public Class Rules
         Assert.Contains("Neu: ILStg=256, ILOff=2", text)
     End Sub
 
-    ' The form's coefficients in the order VL, VH, IL, IH, as Connect reads them from the device.
-    Private Shared Function Read() As Integer()
-        Return Run(Function() New Integer() {M.VLStg, M.VLOff, M.VHStg, M.VHOff, M.ILStg, M.ILOff, M.IHStg, M.IHOff})
-    End Function
-
     <Fact>
     Public Sub ReadAndWriteFrameAddressesAndData()
         ' Plays the device: records each command and answers from the script.
@@ -270,8 +260,9 @@ Public Class Rules
         Using pair As New Scripted(answers)
             SelectPort()
             Click(M.B_Connect)
-            ' Bytes in the order VL, VH, IL, IH: slope high, low, then offset + 1.
-            Assert.Equal({712, -1, 2454, 4, 385, 2, 3327, 1}, Read())
+            ' Bytes in the order VL, VH, IL, IH: slope high, low, then offset + 1. The form's
+            ' coefficients read VH, VL, IH, IL.
+            Assert.Equal({2454, 4, 712, -1, 3327, 1, 385, 2}, Coefficients())
             Assert.Equal(129, CInt(Run(Function() CallPrivate(M, "ReadFromPIC", CByte(200)))))
             Assert.True(Run(Function() M.WriteToPIC(2, 5)))
             Assert.False(Run(Function() M.WriteToPIC(2, 200)))
@@ -305,7 +296,7 @@ Public Class Rules
                         End Using
                     End Sub)
                 Assert.Equal("Es traten Fehler bei der Übertragung an den PIC auf.", Run(Function() Messages.Last))
-                Assert.Equal({712, -1, 2454, 4, 385, 2, 3327, 1}, Read())
+                Assert.Equal({2454, 4, 712, -1, 3327, 1, 385, 2}, Coefficients())
             Next
             Assert.Equal(24, pair.Commands.Length)
             Click(M.B_Connect)
