@@ -62,7 +62,7 @@ namespace _9979wrap
 
         public DataPrase()
         {
-            countdown.Elapsed += (Countdown_Elapsed);
+            countdown.Elapsed += Countdown_Elapsed;
         }
 
         /// <summary>
@@ -212,10 +212,10 @@ namespace _9979wrap
 
                             case 1:
                                 DataMaxMin dataMaxMin = new DataMaxMin();
-                                byte DataMaxMinflag = Convert.ToByte(dict["Flag"]);
-                                dataMaxMin.IsHOLD = Convert.ToBoolean(DataMaxMinflag & 0x01);
-                                dataMaxMin.IsRANGE = Convert.ToBoolean((DataMaxMinflag >> 1) & 0x01);
-                                dataMaxMin.IsLO = Convert.ToBoolean((DataMaxMinflag >> 3) & 0x01);
+                                byte dataMaxMinflag = Convert.ToByte(dict["Flag"]);
+                                dataMaxMin.IsHOLD = Convert.ToBoolean(dataMaxMinflag & 0x01);
+                                dataMaxMin.IsRANGE = Convert.ToBoolean((dataMaxMinflag >> 1) & 0x01);
+                                dataMaxMin.IsLO = Convert.ToBoolean((dataMaxMinflag >> 3) & 0x01);
                                 dataMaxMin.MeasType = Convert.ToInt32(dict["MeasType"]);
                                 dataMaxMin.Value = Convert.ToSingle(dict["Value"]);
                                 dataMaxMin.StrValue = Convert.ToString(dict["StrValue"]);
@@ -402,9 +402,9 @@ namespace _9979wrap
                                 dataFreq.Unit = GetUnit(Convert.ToString(dict["Unit"]));
 
                                 dataFreq.Time = DateTime.ParseExact(dict["Time"], "yyMMddHHmmss", CultureInfo.CurrentCulture);
-                                byte dataTimeFormat = Convert.ToByte(dict["TimeFormat"]);
-                                dataFreq.Is24Hour = Convert.ToBoolean((dataTimeFormat) & 0x01);
-                                dataFreq.IsMDY = Convert.ToBoolean((dataTimeFormat >> 1) & 0x01);
+                                byte dataFreqTimeFormat = Convert.ToByte(dict["TimeFormat"]);
+                                dataFreq.Is24Hour = Convert.ToBoolean(dataFreqTimeFormat & 0x01);
+                                dataFreq.IsMDY = Convert.ToBoolean((dataFreqTimeFormat >> 1) & 0x01);
 
                                 if (praseEvent != null)
                                 {
