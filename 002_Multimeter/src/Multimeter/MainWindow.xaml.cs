@@ -124,18 +124,18 @@ namespace Multimeter
             {
                 // iPt indexes both the x-axis labels and Common.ObsCurveColect, so the two must
                 // stay the same length and order. Bar curves get an empty tooltip.
-                string strTime = (string)pane.XAxis.Scale.TextLabels[iPt];
+                string strTime = pane.XAxis.Scale.TextLabels[iPt];
 
-                string msg1 = this.FindResource("strTime") as string;
-                string msg2 = this.FindResource("strValue") as string;
-                string msg3 = this.FindResource("strUnit") as string;
+                string timeLabel = this.FindResource("strTime") as string;
+                string valueLabel = this.FindResource("strValue") as string;
+                string unitLabel = this.FindResource("strUnit") as string;
 
                 // The unit shown is the first curve's label, whatever curve is hovered.
                 string unit = pane.CurveList[0].Label.Text;//line
 
                 // The point number is shown from 1, so iPt 2 appears as "No.:3".
                 strReturn = string.Format("No.:{0}\r\n{1}:{2}\r\n{3}:{4}\r\n{5}:{6}",
-                    iPt + 1, msg1, strTime, msg2, Common.ObsCurveColect[iPt].Value, msg3, unit);
+                    iPt + 1, timeLabel, strTime, valueLabel, Common.ObsCurveColect[iPt].Value, unitLabel, unit);
 
             }
             return strReturn;
@@ -203,9 +203,9 @@ namespace Multimeter
                         {
                             if (pageMain.btnSampling.IsChecked == true)
                             {
-                                string msg11 = FindResource("MsgTips") as string;
-                                string msg1 = FindResource("MsgSample") as string;
-                                System.Windows.MessageBox.Show(msg1, msg11, MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                                string title = FindResource("MsgTips") as string;
+                                string message = FindResource("MsgSample") as string;
+                                System.Windows.MessageBox.Show(message, title, MessageBoxButton.OK, MessageBoxImage.Asterisk);
                                 return;
                             }
 
@@ -215,8 +215,7 @@ namespace Multimeter
                     default:
                         {
 
-                            Page_DataSheet sheet = null;
-                            sheet = (Tab_DataSheet.SelectedItem as MControls.TabItem).Content as Page_DataSheet;
+                            Page_DataSheet sheet = (Tab_DataSheet.SelectedItem as MControls.TabItem).Content as Page_DataSheet;
 
                             SaveFileDialog sf = new SaveFileDialog();
                             sf.FileName = sheet.lblFileName.Content as string;
@@ -230,9 +229,9 @@ namespace Multimeter
                                 System.Threading.Tasks.Task.Factory.StartNew(() =>
                                 {
                                     string sheetPath = sf.FileName;
-                                    ModelHandler<Cut_ListData> cListData = new ModelHandler<Cut_ListData>();
-                                    IList<Cut_ListData> ResultModelLst = ToResultModelLst(sheet.ObsAllColect);
-                                    System.Data.DataTable dt = cListData.FillDataTable((List<Cut_ListData>)ResultModelLst);
+                                    ModelHandler<Cut_ListData> modelHandler = new ModelHandler<Cut_ListData>();
+                                    IList<Cut_ListData> rows = ToResultModelLst(sheet.ObsAllColect);
+                                    System.Data.DataTable dt = modelHandler.FillDataTable((List<Cut_ListData>)rows);
 
                                     bool result = false;
                                     // FilterIndex is 1-based and follows the filter order: xlsx,
@@ -258,13 +257,13 @@ namespace Multimeter
 
                                     if (result)
                                     {
-                                        string msg1 = this.FindResource("msgExport") as string;
-                                        System.Windows.MessageBox.Show(msg1, "", MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                                        string message = this.FindResource("msgExport") as string;
+                                        System.Windows.MessageBox.Show(message, "", MessageBoxButton.OK, MessageBoxImage.Asterisk);
                                     }
                                     else
                                     {
-                                        string msg1 = this.FindResource("msgExport2") as string;
-                                        System.Windows.MessageBox.Show(msg1, "", MessageBoxButton.OK, MessageBoxImage.Error);
+                                        string message = this.FindResource("msgExport2") as string;
+                                        System.Windows.MessageBox.Show(message, "", MessageBoxButton.OK, MessageBoxImage.Error);
                                     }
                                 });
 
@@ -285,8 +284,8 @@ namespace Multimeter
         {
             IList<Cut_ListData> resultlst = new List<Cut_ListData>();
             // Each ListData is converted by an explicit cast. An empty list gives an empty result.
-            foreach (var list in lst)
-                resultlst.Add((Cut_ListData)list);
+            foreach (var item in lst)
+                resultlst.Add((Cut_ListData)item);
             return resultlst;
         }
 
@@ -759,9 +758,9 @@ namespace Multimeter
             // Refused while sampling is on, as in btnReport_Click and btnDownload_Click.
             if (pageMain.btnSampling.IsChecked == true)
             {
-                string msg11 = FindResource("MsgTips") as string;
-                string msg1 = FindResource("MsgSample") as string;
-                System.Windows.MessageBox.Show(msg1, msg11, MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                string title = FindResource("MsgTips") as string;
+                string message = FindResource("MsgSample") as string;
+                System.Windows.MessageBox.Show(message, title, MessageBoxButton.OK, MessageBoxImage.Asterisk);
                 return;
             }
             pageMain.Setting();//C160设置
@@ -772,9 +771,9 @@ namespace Multimeter
         {
             if (pageMain.btnSampling.IsChecked == true)
             {
-                string msg11 = FindResource("MsgTips") as string;
-                string msg1 = FindResource("MsgSample") as string;
-                System.Windows.MessageBox.Show(msg1, msg11, MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                string title = FindResource("MsgTips") as string;
+                string message = FindResource("MsgSample") as string;
+                System.Windows.MessageBox.Show(message, title, MessageBoxButton.OK, MessageBoxImage.Asterisk);
                 return;
             }
 
@@ -804,9 +803,9 @@ namespace Multimeter
                                     {
                                         progressWindow.Visibility = Visibility.Collapsed;
                                     }));
-                            string msg1 = FindResource("MsgTips") as string;
-                            string msg2 = FindResource("MsgDownloadDisconnect") as string;
-                            System.Windows.MessageBox.Show(msg2, msg1, MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                            string title = FindResource("MsgTips") as string;
+                            string message = FindResource("MsgDownloadDisconnect") as string;
+                            System.Windows.MessageBox.Show(message, title, MessageBoxButton.OK, MessageBoxImage.Asterisk);
                         }
                         else if (pageMain.errorCount == 0)
                         {
@@ -815,9 +814,9 @@ namespace Multimeter
                                   {
                                       progressWindow.Visibility = Visibility.Collapsed;
                                   }));
-                            string msg1 = FindResource("MsgTips") as string;
-                            string msg2 = FindResource("MsgDownloadError") as string;
-                            System.Windows.MessageBox.Show(msg2, msg1, MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                            string title = FindResource("MsgTips") as string;
+                            string message = FindResource("MsgDownloadError") as string;
+                            System.Windows.MessageBox.Show(message, title, MessageBoxButton.OK, MessageBoxImage.Asterisk);
                         }
                         else
                         {
@@ -829,9 +828,9 @@ namespace Multimeter
                                     {
                                         progressWindow.Visibility = Visibility.Collapsed;
                                     }));
-                            string msg1 = FindResource("MsgTips") as string;
-                            string msg2 = FindResource("MsgDownloadOK") as string;
-                            System.Windows.MessageBox.Show(msg2, msg1, MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                            string title = FindResource("MsgTips") as string;
+                            string message = FindResource("MsgDownloadOK") as string;
+                            System.Windows.MessageBox.Show(message, title, MessageBoxButton.OK, MessageBoxImage.Asterisk);
                         }
                     };
 

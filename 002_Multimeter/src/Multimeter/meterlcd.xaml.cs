@@ -405,7 +405,7 @@ namespace Multimeter
                     if (meterData.IsMS || meterData.IsTRIGP || meterData.IsTRIGN)
                     {
                         // 脉宽
-                        if (meterData.MeasType == 16)
+                        if (meterData.MeasType == (int)MainWindow.MeasType.HZ1)
                         {
                             lblSupValue.Content = meterData.Data[1].StrValue;
                             lblSupUnit.Content = meterData.Data[1].Unit;

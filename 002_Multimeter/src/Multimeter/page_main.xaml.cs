@@ -118,15 +118,15 @@ namespace Multimeter
             SamplingTimer.Elapsed += SamplingTimer_Elapsed;
             SamplingTimer.AutoReset = true;
             //获取设置的 时间间隔
-            xmlConfig xx = new xmlConfig();
-            string rateMin = xx.ReadConfig("SamplingRateMin");//采样 分钟
-            string rateSec = xx.ReadConfig("SamplingRateSec");//采样 秒
-            string timeHour = xx.ReadConfig("SamplingTimeH");//采样 小时
-            string timeMin = xx.ReadConfig("SamplingTimeMin");//采样 分钟
+            xmlConfig config = new xmlConfig();
+            string rateMin = config.ReadConfig("SamplingRateMin");//采样 分钟
+            string rateSec = config.ReadConfig("SamplingRateSec");//采样 秒
+            string timeHour = config.ReadConfig("SamplingTimeH");//采样 小时
+            string timeMin = config.ReadConfig("SamplingTimeMin");//采样 分钟
 
             // int.Parse throws if SamplingMode is missing or not a number. Any mode other than 0
             // or 1 leaves the timer stopped.
-            int samplingMode = int.Parse(xx.ReadConfig("SamplingMode"));//采样模式
+            int samplingMode = int.Parse(config.ReadConfig("SamplingMode"));//采样模式
             switch (samplingMode)
             {
                 case 0://按设置频率采样
@@ -345,12 +345,12 @@ namespace Multimeter
                                 // not widen the Y axis.
                                 if (drawData >= int.MaxValue)
                                 {
-                                    zedControl1.GraphPane.CurveList[0].AddPoint(x, 2147483647);
+                                    zedControl1.GraphPane.CurveList[0].AddPoint(x, int.MaxValue);
                                     isDraw = false;
                                 }
                                 if (drawData <= int.MinValue)
                                 {
-                                    zedControl1.GraphPane.CurveList[0].AddPoint(x, -2147483648);
+                                    zedControl1.GraphPane.CurveList[0].AddPoint(x, int.MinValue);
                                     isDraw = false;
                                 }
                                 if (isDraw)
@@ -415,8 +415,8 @@ namespace Multimeter
 
         private static void OnIsConnnectedChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
-            Page_Main invoker = d as Page_Main;
-            invoker.IsConnnected = (bool)e.NewValue;
+            Page_Main page = d as Page_Main;
+            page.IsConnnected = (bool)e.NewValue;
         }
 
 
@@ -437,7 +437,7 @@ namespace Multimeter
                 else
                 {
                     (ownerWindow.btnScan.Background as ImageBrush).ImageSource = new System.Windows.Media.Imaging.BitmapImage(new Uri("pack://application:,,,/Resource/ble.png"));
-                    meterLCD.meterLCD.DataCount = 0;
+                    meterLCD.DataCount = 0;
                 }
                 // IsConnnected, the LCD flag and IsConnecting all follow the same status.
                 IsConnnected = status;
@@ -646,27 +646,27 @@ namespace Multimeter
                 Task.Factory.StartNew(() =>
                 {
                     string downFileName = sf.FileName;
-                    ModelHandler<Cut_ListData> modelHandleJiaju = new ModelHandler<Cut_ListData>();
-                    var meter = MainWindow.ToResultModelLst(ObsCollect.ToList());
-                    var contentlist = modelHandleJiaju.FillDataTable(meter.ToList());
-                    bool a = false;
+                    ModelHandler<Cut_ListData> modelHandler = new ModelHandler<Cut_ListData>();
+                    var rows = MainWindow.ToResultModelLst(ObsCollect.ToList());
+                    var contentlist = modelHandler.FillDataTable(rows.ToList());
+                    bool exported = false;
                     // FilterIndex is 1-based and follows the filter order: 1 xlsx, 2 csv, 3 txt.
                     switch (sf.FilterIndex)
                     {
                         case 1:
-                            a = NPOIHelper.ExportDTtoExcel(contentlist, null, downFileName);
+                            exported = NPOIHelper.ExportDTtoExcel(contentlist, null, downFileName);
                             break;
                         case 2:
-                            a = CsvHelper.dt2csv(contentlist, downFileName);
+                            exported = CsvHelper.dt2csv(contentlist, downFileName);
                             break;
                         case 3:
-                            a = TxtHelper.dt2txt(contentlist, downFileName);
+                            exported = TxtHelper.dt2txt(contentlist, downFileName);
                             break;
                         default:
                             break;
                     }
                     // Any other index leaves the result false, which is reported as a failure.
-                    if (a)
+                    if (exported)
                     {
                         string msgExport = this.FindResource("msgExport") as string;
                         MessageBox.Show(msgExport, "", MessageBoxButton.OK, MessageBoxImage.Asterisk);
@@ -688,8 +688,8 @@ namespace Multimeter
             // sender is the item the handler is attached to. Click is a bubbling routed event, so
             // a click on menuSave or menuExit reaches this method a second time with sender
             // menuFile, and the menuFile case runs then.
-            MenuItem Obj = sender as MenuItem;
-            switch (Obj.Name)
+            MenuItem item = sender as MenuItem;
+            switch (item.Name)
             {
                 case "menuFile":
                     btnReport_Click(null, new RoutedEventArgs());
@@ -713,10 +713,9 @@ namespace Multimeter
                     MessageBox.Show(str);
                     break;
                 case "menuZh":
-                    xmlConfig xx1 = new xmlConfig();
                     // The choice is written to the config first so it lasts beyond this run, then
                     // applied at once.
-                    xx1.WriteConfig("Language", "zh-CN");
+                    new xmlConfig().WriteConfig("Language", "zh-CN");
                     App.UpdateCulture("zh-CN");
                     // IsCheckable toggles only the clicked item, so both marks are set by hand to
                     // keep them exclusive.
@@ -724,8 +723,7 @@ namespace Multimeter
                     menuEn.IsChecked = false;
                     break;
                 case "menuEn":
-                    xmlConfig xx2 = new xmlConfig();
-                    xx2.WriteConfig("Language", "en-US");
+                    new xmlConfig().WriteConfig("Language", "en-US");
                     App.UpdateCulture("en-US");
                     menuZh.IsChecked = false;
                     menuEn.IsChecked = true;
@@ -740,8 +738,8 @@ namespace Multimeter
         }
         private void menuLanguage_Loaded(object sender, RoutedEventArgs e)
         {
-            xmlConfig xx = new xmlConfig();
-            string sz_Language = xx.ReadConfig("Language");
+            xmlConfig config = new xmlConfig();
+            string sz_Language = config.ReadConfig("Language");
             // Anything other than "en-US", including a missing value, checks Chinese.
             if (sz_Language == "en-US")
             {
@@ -761,9 +759,9 @@ namespace Multimeter
         #region 用户控件【关闭】触发设备退出
         private void Window_ContentRendered(object sender, EventArgs e)
         {
-            xmlConfig xx = new xmlConfig();
-            xx.IniReset();
-            string sz_Language = xx.ReadConfig("Language");
+            xmlConfig config = new xmlConfig();
+            config.IniReset();
+            string sz_Language = config.ReadConfig("Language");
             App.UpdateCulture(sz_Language);
         }
         private void Window_Closing(object sender, System.ComponentModel.CancelEventArgs e)
@@ -851,13 +849,13 @@ namespace Multimeter
                     // Stopped before it is reconfigured, since it is already running.
                     SamplingTimer.Stop();
                     //获取设置的 时间间隔
-                    xmlConfig xx = new xmlConfig();
-                    string rateMin = xx.ReadConfig("SamplingRateMin");//采样 分钟
-                    string rateSec = xx.ReadConfig("SamplingRateSec");//采样 秒
-                    string timeHour = xx.ReadConfig("SamplingTimeH");//采样 小时
-                    string timeMin = xx.ReadConfig("SamplingTimeMin");//采样 分钟
+                    xmlConfig config = new xmlConfig();
+                    string rateMin = config.ReadConfig("SamplingRateMin");//采样 分钟
+                    string rateSec = config.ReadConfig("SamplingRateSec");//采样 秒
+                    string timeHour = config.ReadConfig("SamplingTimeH");//采样 小时
+                    string timeMin = config.ReadConfig("SamplingTimeMin");//采样 分钟
 
-                    int samplingMode = int.Parse(xx.ReadConfig("SamplingMode"));//采样模式
+                    int samplingMode = int.Parse(config.ReadConfig("SamplingMode"));//采样模式
                     switch (samplingMode)
                     {
                         case 0://按设置频率采样
@@ -901,9 +899,9 @@ namespace Multimeter
                     IsCanSampling = false;
                     //保存ObsCollect
                     SamplingTimer.Stop();
-                    ModelHandler<Cut_ListData> modelHandleJiaju = new ModelHandler<Cut_ListData>();
-                    var meter = (List<Cut_ListData>)MainWindow.ToResultModelLst(ObsCollect);
-                    var contentlist = modelHandleJiaju.FillDataTable(meter);
+                    ModelHandler<Cut_ListData> modelHandler = new ModelHandler<Cut_ListData>();
+                    var rows = (List<Cut_ListData>)MainWindow.ToResultModelLst(ObsCollect);
+                    var contentlist = modelHandler.FillDataTable(rows);
                     bool saved = false;
                     switch(FileSaveType)
                     {
@@ -950,11 +948,11 @@ namespace Multimeter
         {
             string dataStr = "";
             MeterData meterData = new MeterData();
-            switch (data.Type)
+            switch ((MeterDataType)data.Type)
             {
                 // Type selects the packet class, and the cast throws if the two disagree. Types
                 // without a case give a MeterData with no entries.
-                case 1://DataCommon(DataBase data)
+                case MeterDataType.DataCommon:
                     _9979wrap.DataCommon dataCommon = (_9979wrap.DataCommon)data;
                     meterData.DataCount = 1;
                     meterData.Type = dataCommon.Type;
@@ -963,16 +961,16 @@ namespace Multimeter
                     meterData.IsRANGE = dataCommon.IsRANGE;
                     meterData.IsLO = dataCommon.IsLO;
 
-                    DetailData detailData_ = new DetailData();
-                    detailData_.Value = dataCommon.Value;
-                    detailData_.StrValue = dataCommon.StrValue;
-                    detailData_.Unit = dataCommon.Unit;
+                    DetailData commonDetail = new DetailData();
+                    commonDetail.Value = dataCommon.Value;
+                    commonDetail.StrValue = dataCommon.StrValue;
+                    commonDetail.Unit = dataCommon.Unit;
 
-                    meterData.Data.Add(detailData_);
+                    meterData.Data.Add(commonDetail);
                     dataStr = string.Format("IsHold:{0},IsRange:{1},Value:{2},Unit:{3},Time:{4},IsPm:{5},IsMDY:{6}",
                         dataCommon.IsHOLD, dataCommon.IsRANGE, dataCommon.StrValue, dataCommon.Unit, dataCommon.Time, dataCommon.Is24Hour, dataCommon.IsMDY);
                     break;
-                case 2://DataMaxMin data
+                case MeterDataType.DataMaxMin:
                     _9979wrap.DataMaxMin dataMaxMin = (_9979wrap.DataMaxMin)data;
                     // Entry order: value, max, min, average.
                     meterData.DataCount = 4;
@@ -982,30 +980,30 @@ namespace Multimeter
                     meterData.IsRANGE = dataMaxMin.IsRANGE;
                     meterData.IsLO = dataMaxMin.IsLO;
 
-                    DetailData detailData1_ = new DetailData();
-                    detailData1_.Value = dataMaxMin.Value;
-                    detailData1_.StrValue = dataMaxMin.StrValue;
-                    detailData1_.Unit = dataMaxMin.Unit;
-                    meterData.Data.Add(detailData1_);
-                    DetailData detailData2_ = new DetailData();
-                    detailData2_.Value = dataMaxMin.MaxValue;
-                    detailData2_.StrValue = dataMaxMin.StrMaxValue;
-                    detailData2_.Unit = dataMaxMin.MaxUnit;
-                    meterData.Data.Add(detailData2_);
-                    DetailData detailData3_ = new DetailData();
-                    detailData3_.Value = dataMaxMin.MinValue;
-                    detailData3_.StrValue = dataMaxMin.StrMinValue;
-                    detailData3_.Unit = dataMaxMin.MinUnit;
-                    meterData.Data.Add(detailData3_);
-                    DetailData detailData4_ = new DetailData();
-                    detailData4_.Value = dataMaxMin.AvgValue;
-                    detailData4_.StrValue = dataMaxMin.StrAvgValue;
-                    detailData4_.Unit = dataMaxMin.AvgUnit;
-                    meterData.Data.Add(detailData4_);
+                    DetailData maxMinDetail = new DetailData();
+                    maxMinDetail.Value = dataMaxMin.Value;
+                    maxMinDetail.StrValue = dataMaxMin.StrValue;
+                    maxMinDetail.Unit = dataMaxMin.Unit;
+                    meterData.Data.Add(maxMinDetail);
+                    DetailData maxDetail = new DetailData();
+                    maxDetail.Value = dataMaxMin.MaxValue;
+                    maxDetail.StrValue = dataMaxMin.StrMaxValue;
+                    maxDetail.Unit = dataMaxMin.MaxUnit;
+                    meterData.Data.Add(maxDetail);
+                    DetailData minDetail = new DetailData();
+                    minDetail.Value = dataMaxMin.MinValue;
+                    minDetail.StrValue = dataMaxMin.StrMinValue;
+                    minDetail.Unit = dataMaxMin.MinUnit;
+                    meterData.Data.Add(minDetail);
+                    DetailData avgDetail = new DetailData();
+                    avgDetail.Value = dataMaxMin.AvgValue;
+                    avgDetail.StrValue = dataMaxMin.StrAvgValue;
+                    avgDetail.Unit = dataMaxMin.AvgUnit;
+                    meterData.Data.Add(avgDetail);
                     dataStr = string.Format("IsHold:{0},IsRange:{1},Value:{2},Unit:{3},Max:{4},MaxUnit:{5},MaxTime{6},Min:{7},MinUnit:{8},MinTime:{9},Avg:{10},AvgUnit:{11},AvgTime:{12},StartTime:{13}",
                          dataMaxMin.IsHOLD, dataMaxMin.IsRANGE, dataMaxMin.StrValue, dataMaxMin.Unit, dataMaxMin.StrMaxValue, dataMaxMin.MaxUnit, dataMaxMin.MaxTime, dataMaxMin.StrMinValue, dataMaxMin.MinUnit, dataMaxMin.MinTime, dataMaxMin.StrAvgValue, dataMaxMin.AvgUnit, dataMaxMin.AvgTime, dataMaxMin.StartTime);
                     break;
-                case 3://DataRel data
+                case MeterDataType.DataRel:
                     _9979wrap.DataRel dataRel = (_9979wrap.DataRel)data;
                     meterData.DataCount = 3;
                     meterData.Type = dataRel.Type;
@@ -1014,37 +1012,37 @@ namespace Multimeter
                     meterData.IsRANGE = dataRel.IsRANGE;
                     meterData.IsLO = dataRel.IsLO;
 
-                    DetailData detailData11_ = new DetailData();
-                    detailData11_.Value = dataRel.Value;
-                    detailData11_.StrValue = dataRel.StrValue;
-                    DetailData detailData22_ = new DetailData();
-                    detailData22_.Value = dataRel.RefValue;
-                    detailData22_.StrValue = dataRel.StrRefValue;
-                    DetailData detailData33_ = new DetailData();
-                    detailData33_.Value = dataRel.RelValue;
-                    detailData33_.StrValue = dataRel.StrRelValue;
-                    detailData33_.Unit = dataRel.Unit;
+                    DetailData relValueDetail = new DetailData();
+                    relValueDetail.Value = dataRel.Value;
+                    relValueDetail.StrValue = dataRel.StrValue;
+                    DetailData refDetail = new DetailData();
+                    refDetail.Value = dataRel.RefValue;
+                    refDetail.StrValue = dataRel.StrRefValue;
+                    DetailData relDetail = new DetailData();
+                    relDetail.Value = dataRel.RelValue;
+                    relDetail.StrValue = dataRel.StrRelValue;
+                    relDetail.Unit = dataRel.Unit;
                     // For "VE", the reading and the reference get unit "V", while the relative
                     // value keeps the raw unit.
                     if (dataRel.Unit == "VE")
                     {
-                        detailData22_.Unit = "V";
-                        detailData11_.Unit = "V";
+                        refDetail.Unit = "V";
+                        relValueDetail.Unit = "V";
                     }
                     else
                     {
-                        detailData22_.Unit = dataRel.Unit;
-                        detailData11_.Unit = dataRel.Unit;
+                        refDetail.Unit = dataRel.Unit;
+                        relValueDetail.Unit = dataRel.Unit;
                     }
 
                     // The relative value goes first, so it is the one plotted.
-                    meterData.Data.Add(detailData33_);
-                    meterData.Data.Add(detailData22_);
-                    meterData.Data.Add(detailData11_);
+                    meterData.Data.Add(relDetail);
+                    meterData.Data.Add(refDetail);
+                    meterData.Data.Add(relValueDetail);
                     dataStr = string.Format("IsHold:{0},IsRange:{1},Value:{2},RefValue:{3},RelValue:{4},Unit:{5},Time:{6},IsPm:{7},IsMDY:{8}",
                         dataRel.IsHOLD, dataRel.IsRANGE, dataRel.StrValue, dataRel.StrRefValue, dataRel.StrRelValue, dataRel.Unit, dataRel.Time, dataRel.Is24Hour, dataRel.IsMDY);
                     break;
-                case 4://DataPeak data
+                case MeterDataType.DataPeak:
                     _9979wrap.DataPeak dataPeak = (_9979wrap.DataPeak)data;
                     meterData.DataCount = 3;
                     meterData.Type = dataPeak.Type;
@@ -1055,31 +1053,31 @@ namespace Multimeter
 
                     // Order here is value, max, average, min, unlike case 2; all four use the main
                     // unit.
-                    DetailData detailData1__ = new DetailData();
-                    detailData1__.Value = dataPeak.Value;
-                    detailData1__.StrValue = dataPeak.StrValue;
-                    detailData1__.Unit = dataPeak.Unit;
-                    meterData.Data.Add(detailData1__);
-                    DetailData detailData2__ = new DetailData();
-                    detailData2__.Value = dataPeak.MaxValue;
-                    detailData2__.StrValue = dataPeak.StrMaxValue;
-                    detailData2__.Unit = dataPeak.Unit;
-                    meterData.Data.Add(detailData2__);
-                    DetailData detailData3__ = new DetailData();
-                    detailData3__.Value = dataPeak.AvgValue;
-                    detailData3__.StrValue = dataPeak.StrAvgValue;
-                    detailData3__.Unit = dataPeak.Unit;
-                    meterData.Data.Add(detailData3__);
-                    DetailData detailData4__ = new DetailData();
-                    detailData4__.Value = dataPeak.MinValue;
-                    detailData4__.StrValue = dataPeak.StrMinValue;
-                    detailData4__.Unit = dataPeak.Unit;
-                    meterData.Data.Add(detailData4__);
+                    DetailData peakDetail = new DetailData();
+                    peakDetail.Value = dataPeak.Value;
+                    peakDetail.StrValue = dataPeak.StrValue;
+                    peakDetail.Unit = dataPeak.Unit;
+                    meterData.Data.Add(peakDetail);
+                    DetailData peakMaxDetail = new DetailData();
+                    peakMaxDetail.Value = dataPeak.MaxValue;
+                    peakMaxDetail.StrValue = dataPeak.StrMaxValue;
+                    peakMaxDetail.Unit = dataPeak.Unit;
+                    meterData.Data.Add(peakMaxDetail);
+                    DetailData peakAvgDetail = new DetailData();
+                    peakAvgDetail.Value = dataPeak.AvgValue;
+                    peakAvgDetail.StrValue = dataPeak.StrAvgValue;
+                    peakAvgDetail.Unit = dataPeak.Unit;
+                    meterData.Data.Add(peakAvgDetail);
+                    DetailData peakMinDetail = new DetailData();
+                    peakMinDetail.Value = dataPeak.MinValue;
+                    peakMinDetail.StrValue = dataPeak.StrMinValue;
+                    peakMinDetail.Unit = dataPeak.Unit;
+                    meterData.Data.Add(peakMinDetail);
 
                     dataStr = string.Format("IsHold:{0},IsRange:{1},IsCF:{2},Value:{3},Unit:{4},Max:{5},MaxTime{6},Min:{7},MinTime:{8},Avg:{9},AvgTime:{10},StartTime:{11}",
                          dataPeak.IsHOLD, dataPeak.IsRANGE, dataPeak.IsLO, dataPeak.StrValue, dataPeak.Unit, dataPeak.StrMaxValue, dataPeak.MaxTime, dataPeak.StrMinValue, dataPeak.MinTime, dataPeak.StrAvgValue, dataPeak.AvgTime, dataPeak.StartTime);
                     break;
-                case 5://DataDCAC data
+                case MeterDataType.DataDCAC:
                     _9979wrap.DataDCAC dataDCAC = (_9979wrap.DataDCAC)data;
                     meterData.DataCount = 3;
                     meterData.Type = dataDCAC.Type;
@@ -1089,27 +1087,27 @@ namespace Multimeter
                     meterData.IsLO = dataDCAC.IsLO;
 
                     // Order: DC, AC, sum.
-                    DetailData detailData1___ = new DetailData();
-                    detailData1___.Value = dataDCAC.DCValue;
-                    detailData1___.StrValue = dataDCAC.StrDCValue;
-                    detailData1___.Unit = dataDCAC.DCUnit;
-                    meterData.Data.Add(detailData1___);
-                    DetailData detailData2___ = new DetailData();
-                    detailData2___.Value = dataDCAC.ACValue;
-                    detailData2___.StrValue = dataDCAC.StrACValue;
-                    detailData2___.Unit = dataDCAC.ACUnit;
-                    meterData.Data.Add(detailData2___);
-                    DetailData detailData3___ = new DetailData();
-                    detailData3___.Value = dataDCAC.SumValue;
-                    detailData3___.StrValue = dataDCAC.StrSumValue;
-                    detailData3___.Unit = dataDCAC.SumUnit;
-                    meterData.Data.Add(detailData3___);
+                    DetailData dcDetail = new DetailData();
+                    dcDetail.Value = dataDCAC.DCValue;
+                    dcDetail.StrValue = dataDCAC.StrDCValue;
+                    dcDetail.Unit = dataDCAC.DCUnit;
+                    meterData.Data.Add(dcDetail);
+                    DetailData acDetail = new DetailData();
+                    acDetail.Value = dataDCAC.ACValue;
+                    acDetail.StrValue = dataDCAC.StrACValue;
+                    acDetail.Unit = dataDCAC.ACUnit;
+                    meterData.Data.Add(acDetail);
+                    DetailData sumDetail = new DetailData();
+                    sumDetail.Value = dataDCAC.SumValue;
+                    sumDetail.StrValue = dataDCAC.StrSumValue;
+                    sumDetail.Unit = dataDCAC.SumUnit;
+                    meterData.Data.Add(sumDetail);
 
 
                     dataStr = string.Format("IsHold:{0},IsRange:{1},DCValue:{2},DCUnit:{3},ACValue:{4},ACUnit:{5},SumValue:{6},SumUnit:{7},Time:{8},IsPm:{9},IsMDY:{10}",
                          dataDCAC.IsHOLD, dataDCAC.IsRANGE, dataDCAC.StrDCValue, dataDCAC.DCUnit, dataDCAC.StrACValue, dataDCAC.ACUnit, dataDCAC.StrSumValue, dataDCAC.SumUnit, dataDCAC.Time, dataDCAC.Is24Hour, dataDCAC.IsMDY);
                     break;
-                case 6://DataACDB data
+                case MeterDataType.DataACDB:
                     _9979wrap.DataACDB dataACDB = (_9979wrap.DataACDB)data;
                     meterData.DataCount = 2;
                     meterData.Type = dataACDB.Type;
@@ -1119,20 +1117,20 @@ namespace Multimeter
                     meterData.IsLO = dataACDB.IsLO;
 
                     // Order: AC, dB. The record has no dB text, so it is formatted here.
-                    DetailData detailData1_____ = new DetailData();
-                    detailData1_____.Value = dataACDB.ACValue;
-                    detailData1_____.StrValue = dataACDB.StrACValue;
-                    detailData1_____.Unit = dataACDB.ACUnit;
-                    meterData.Data.Add(detailData1_____);
-                    DetailData detailData2_____ = new DetailData();
-                    detailData2_____.Value = dataACDB.DBValue;
-                    detailData2_____.StrValue = dataACDB.DBValue.ToString("F2");
-                    detailData2_____.Unit = dataACDB.DBUnit;
-                    meterData.Data.Add(detailData2_____);
+                    DetailData acdbAcDetail = new DetailData();
+                    acdbAcDetail.Value = dataACDB.ACValue;
+                    acdbAcDetail.StrValue = dataACDB.StrACValue;
+                    acdbAcDetail.Unit = dataACDB.ACUnit;
+                    meterData.Data.Add(acdbAcDetail);
+                    DetailData dbDetail = new DetailData();
+                    dbDetail.Value = dataACDB.DBValue;
+                    dbDetail.StrValue = dataACDB.DBValue.ToString("F2");
+                    dbDetail.Unit = dataACDB.DBUnit;
+                    meterData.Data.Add(dbDetail);
                     dataStr = string.Format("IsHold:{0},IsRange:{1},ACValue:{2},ACUnit:{3},DBValue:{4},DBUnit:{5}",
                          dataACDB.IsHOLD, dataACDB.IsRANGE, dataACDB.StrACValue, dataACDB.ACUnit, dataACDB.DBValue, dataACDB.DBUnit);
                     break;
-                case 7://DataFreq data
+                case MeterDataType.DataFreq:
                     _9979wrap.DataFreq dataFreq = (_9979wrap.DataFreq)data;
                     meterData.DataCount = 3;
                     meterData.Type = dataFreq.Type;
@@ -1145,70 +1143,70 @@ namespace Multimeter
                     meterData.IsMS = dataFreq.IsMS;
 
 
-                    DetailData detailData1____ = new DetailData();
-                    detailData1____.Value = dataFreq.Freq;
-                    detailData1____.StrValue = dataFreq.StrFreq;
-                    detailData1____.Unit = dataFreq.FreqUnit;
-                    meterData.Data.Add(detailData1____);
+                    DetailData freqDetail = new DetailData();
+                    freqDetail.Value = dataFreq.Freq;
+                    freqDetail.StrValue = dataFreq.StrFreq;
+                    freqDetail.Unit = dataFreq.FreqUnit;
+                    meterData.Data.Add(freqDetail);
                     // Hz or ms mode adds a second value and the duty cycle, and trigger mode adds
                     // value and duty cycle. With neither mode set, only the frequency is added.
                     if (meterData.IsHZ || meterData.IsMS)
                     {
-                        if (dataFreq.MeasType == 16)
+                        if (dataFreq.MeasType == (int)MainWindow.MeasType.HZ1)
                         {//脉宽
-                            DetailData detailData2____ = new DetailData();
+                            DetailData pulseWidthDetail = new DetailData();
                             // A zero frequency is shown as "OL" instead of being divided by.
                             if (dataFreq.Freq == 0)
                             {
-                                detailData2____.Value = int.MaxValue;
-                                detailData2____.StrValue = "OL";
+                                pulseWidthDetail.Value = int.MaxValue;
+                                pulseWidthDetail.StrValue = "OL";
                             }
                             else
                             {
                                 // Width in ms is duty cycle × 1000 / frequency; a duty cycle of
                                 // 0.25 at 50 Hz gives 5 ms. Results of 100 or more are shown as
                                 // "OL".
-                                detailData2____.Value = 1 * dataFreq.DutyCycle * 1000 / dataFreq.Freq;
-                                if (detailData2____.Value >= 100)
+                                pulseWidthDetail.Value = dataFreq.DutyCycle * 1000 / dataFreq.Freq;
+                                if (pulseWidthDetail.Value >= 100)
                                 {
-                                    detailData2____.StrValue = "OL";
+                                    pulseWidthDetail.StrValue = "OL";
                                 }
                                 else
                                 {
-                                    detailData2____.StrValue = detailData2____.Value.ToString("F2");
+                                    pulseWidthDetail.StrValue = pulseWidthDetail.Value.ToString("F2");
                                 }
                             }
-                            detailData2____.Unit = "ms";
-                            meterData.Data.Add(detailData2____);
+                            pulseWidthDetail.Unit = "ms";
+                            meterData.Data.Add(pulseWidthDetail);
                         }
                         else
                         {//频率
-                            DetailData detailData22____ = new DetailData();
-                            detailData22____.Value = dataFreq.Value;
-                            detailData22____.StrValue = dataFreq.Value.ToString("F2");
-                            detailData22____.Unit = dataFreq.Unit;
-                            meterData.Data.Add(detailData22____);
+                            DetailData freqValueDetail = new DetailData();
+                            freqValueDetail.Value = dataFreq.Value;
+                            freqValueDetail.StrValue = dataFreq.Value.ToString("F2");
+                            freqValueDetail.Unit = dataFreq.Unit;
+                            meterData.Data.Add(freqValueDetail);
                         }
 
-                        DetailData detailData3____ = new DetailData();
+                        DetailData dutyCycleDetail = new DetailData();
                         // DutyCycle is a fraction, so 0.25 is shown as 25.00 %.
-                        detailData3____.Value = dataFreq.DutyCycle * 100;
-                        detailData3____.StrValue = (dataFreq.DutyCycle * 100).ToString("F2");
-                        detailData3____.Unit = "%";
-                        meterData.Data.Add(detailData3____);
+                        dutyCycleDetail.Value = dataFreq.DutyCycle * 100;
+                        dutyCycleDetail.StrValue = (dataFreq.DutyCycle * 100).ToString("F2");
+                        dutyCycleDetail.Unit = "%";
+                        meterData.Data.Add(dutyCycleDetail);
                     }
                     else if (meterData.IsTRIGN || meterData.IsTRIGP)
                     {
-                        DetailData detailData6___ = new DetailData();
-                        detailData6___.Value = dataFreq.Value;
-                        detailData6___.StrValue = dataFreq.Value.ToString("F2");
-                        detailData6___.Unit = dataFreq.Unit;
-                        meterData.Data.Add(detailData6___);
-                        DetailData detailData7___ = new DetailData();
-                        detailData7___.Value = dataFreq.DutyCycle * 100;
-                        detailData7___.StrValue = (dataFreq.DutyCycle * 100).ToString("F2");
-                        detailData7___.Unit = "%";
-                        meterData.Data.Add(detailData7___);
+                        DetailData trigValueDetail = new DetailData();
+                        trigValueDetail.Value = dataFreq.Value;
+                        trigValueDetail.StrValue = dataFreq.Value.ToString("F2");
+                        trigValueDetail.Unit = dataFreq.Unit;
+                        meterData.Data.Add(trigValueDetail);
+                        DetailData trigDutyCycleDetail = new DetailData();
+                        trigDutyCycleDetail.Value = dataFreq.DutyCycle * 100;
+                        trigDutyCycleDetail.StrValue = (dataFreq.DutyCycle * 100).ToString("F2");
+                        trigDutyCycleDetail.Unit = "%";
+                        meterData.Data.Add(trigDutyCycleDetail);
                     }
                     dataStr = string.Format("IsHold:{0},IsRange:{1},IsTRIGP:{2},IsTRIGN:{3},IsHz:{4},IsMS:{5},Freq:{6},DutyCycle:{7},Value:{8},Time:{9},IsPm:{10},IsMDY:{11}",
                          dataFreq.IsHOLD, dataFreq.IsRANGE, dataFreq.IsTRIGP, dataFreq.IsTRIGN, dataFreq.IsHZ, dataFreq.IsMS, dataFreq.Freq, dataFreq.DutyCycle, dataFreq.Value, dataFreq.Time, dataFreq.Is24Hour, dataFreq.IsMDY);
@@ -1252,17 +1250,17 @@ namespace Multimeter
         /// </summary>
         public void Setting()
         {
-            Setting sf = new Setting();
-            sf.Owner = ownerWindow;
-            sf.WindowStartupLocation = WindowStartupLocation.CenterOwner;
-            sf.ShowDialog();
-            xmlConfig xx = new xmlConfig();
-            string rateMin = xx.ReadConfig("SamplingRateMin");//采样 分钟
-            string rateSec = xx.ReadConfig("SamplingRateSec");//采样 秒
-            string timeHour = xx.ReadConfig("SamplingTimeH");//采样 小时
-            string timeMin = xx.ReadConfig("SamplingTimeMin");//采样 分钟
+            Setting settingWindow = new Setting();
+            settingWindow.Owner = ownerWindow;
+            settingWindow.WindowStartupLocation = WindowStartupLocation.CenterOwner;
+            settingWindow.ShowDialog();
+            xmlConfig config = new xmlConfig();
+            string rateMin = config.ReadConfig("SamplingRateMin");//采样 分钟
+            string rateSec = config.ReadConfig("SamplingRateSec");//采样 秒
+            string timeHour = config.ReadConfig("SamplingTimeH");//采样 小时
+            string timeMin = config.ReadConfig("SamplingTimeMin");//采样 分钟
 
-            int samplingMode = int.Parse(xx.ReadConfig("SamplingMode"));//采样模式
+            int samplingMode = int.Parse(config.ReadConfig("SamplingMode"));//采样模式
 
             // Stopped before Interval changes; an unknown mode leaves it stopped.
             SamplingTimer.Stop();
