@@ -57,33 +57,33 @@ namespace Multimeter
                 // The dot matches any single separator character.
                 String pattern = String.Format("^VID_{0}.PID_{1}", VID, PID);
 
-                Regex _rx = new Regex(pattern, RegexOptions.IgnoreCase);
+                Regex regex = new Regex(pattern, RegexOptions.IgnoreCase);
 
-                RegistryKey rk1 = Registry.LocalMachine;
+                RegistryKey localMachine = Registry.LocalMachine;
 
-                RegistryKey rk2 = rk1.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum");
+                RegistryKey enumKey = localMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Enum");
 
-                foreach (string s3 in rk2.GetSubKeyNames())
+                foreach (string enumeratorName in enumKey.GetSubKeyNames())
                 {
-                    RegistryKey rk3 = rk2.OpenSubKey(s3);
+                    RegistryKey enumeratorKey = enumKey.OpenSubKey(enumeratorName);
                     // Only the USB enumerator is searched. Every other subkey is opened and then
                     // skipped.
-                    if (s3 == "USB")
+                    if (enumeratorName == "USB")
                     {
-                        foreach (string s in rk3.GetSubKeyNames())
+                        foreach (string deviceName in enumeratorKey.GetSubKeyNames())
                         {
-                            if (_rx.Match(s).Success)
+                            if (regex.Match(deviceName).Success)
                             {
-                                RegistryKey rk4 = rk3.OpenSubKey(s);
-                                foreach (string s2 in rk4.GetSubKeyNames())
+                                RegistryKey deviceKey = enumeratorKey.OpenSubKey(deviceName);
+                                foreach (string instanceName in deviceKey.GetSubKeyNames())
                                 {
-                                    RegistryKey rk5 = rk4.OpenSubKey(s2);
-                                    RegistryKey rk6 = rk5.OpenSubKey("Device Parameters");
+                                    RegistryKey instanceKey = deviceKey.OpenSubKey(instanceName);
+                                    RegistryKey parametersKey = instanceKey.OpenSubKey("Device Parameters");
                                     // Each instance key under a matching device adds one name, so
                                     // several recorded instances give several entries. An instance
                                     // without Device Parameters is passed over.
-                                    if (rk6 != null)
-                                        comports.Add((string)rk6.GetValue("PortName"));
+                                    if (parametersKey != null)
+                                        comports.Add((string)parametersKey.GetValue("PortName"));
                                 }
                             }
                         }
@@ -109,8 +109,7 @@ namespace Multimeter
             {
                 ASCIIEncoding asciiEncoding = new ASCIIEncoding();
                 byte[] byteArray = new byte[] { (byte)asciiCode };
-                String strCharacter = asciiEncoding.GetString(byteArray);
-                return (strCharacter);
+                return asciiEncoding.GetString(byteArray);
             }
             else
             {
@@ -160,7 +159,7 @@ namespace Multimeter
             cgp.XAxis.MajorGrid.IsVisible = true;
             cgp.XAxis.MajorGrid.Color = gridColor;
             cgp.XAxis.IsAxisSegmentVisible = true;
-            cgp.XAxis.MajorTic.PenWidth = (float)penWidth;
+            cgp.XAxis.MajorTic.PenWidth = penWidth;
 
             cgp.X2Axis.Color = titleColor;
             cgp.X2Axis.Title.FontSpec.IsAntiAlias = true;
@@ -176,7 +175,7 @@ namespace Multimeter
             cgp.X2Axis.MinorTic.IsOpposite = false;
             cgp.X2Axis.Scale.IsVisible = false;
             cgp.X2Axis.IsAxisSegmentVisible = true;
-            cgp.X2Axis.MajorTic.PenWidth = (float)penWidth;
+            cgp.X2Axis.MajorTic.PenWidth = penWidth;
 
             cgp.YAxis.Color = titleColor;
             cgp.YAxis.MajorTic.IsInside = false;
@@ -192,7 +191,7 @@ namespace Multimeter
             cgp.YAxis.Scale.FontSpec.FontColor = titleColor;
             cgp.YAxis.Type = AxisType.Linear;
             cgp.YAxis.IsAxisSegmentVisible = true;
-            cgp.YAxis.MajorTic.PenWidth = (float)penWidth;
+            cgp.YAxis.MajorTic.PenWidth = penWidth;
             // With MagAuto off, ZedGraph does not divide labels by a power of ten, so the labels
             // show raw readings.
             cgp.YAxis.Scale.MagAuto = false;
@@ -211,7 +210,7 @@ namespace Multimeter
             cgp.YAxisList[1].Scale.FontSpec.FontColor = titleColor;
             cgp.YAxisList[1].Type = AxisType.Linear;
             cgp.YAxisList[1].IsAxisSegmentVisible = true;
-            cgp.YAxisList[1].MajorTic.PenWidth = (float)penWidth;
+            cgp.YAxisList[1].MajorTic.PenWidth = penWidth;
             cgp.YAxisList[1].Scale.MagAuto = false;
 
             cgp.Y2Axis.Color = titleColor;
@@ -229,7 +228,7 @@ namespace Multimeter
             cgp.Y2Axis.Scale.FontSpec.FontColor = titleColor;
             cgp.Y2Axis.Type = AxisType.Linear;
             cgp.Y2Axis.IsAxisSegmentVisible = true;
-            cgp.Y2Axis.MajorTic.PenWidth = (float)penWidth;
+            cgp.Y2Axis.MajorTic.PenWidth = penWidth;
             cgp.Y2Axis.Scale.MagAuto = false;
 
             cgp.YAxis.MajorGrid.IsZeroLine = false;

@@ -17,7 +17,6 @@ namespace Multimeter
             try
             {
                 string strLine = "";
-                Encoding encoding = System.Text.Encoding.Default;
                 using (StreamWriter sw = new StreamWriter(strFilePath, false, Encoding.Unicode))
                 {
                     for (int i = 0; i < dt.Columns.Count; i++)

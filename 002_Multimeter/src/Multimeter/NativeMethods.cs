@@ -60,7 +60,7 @@ namespace Multimeter
             {
                 // The strings are already copied into managed strings, so the block can be freed
                 // before the array is used; this also runs on the exception path.
-                IntPtr ptr = _LocalFree(ptrToArray);
+                _LocalFree(ptrToArray);
             }
         }
 

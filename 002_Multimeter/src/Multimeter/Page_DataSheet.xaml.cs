@@ -557,10 +557,10 @@ namespace Multimeter
                         // A 24-bit format drops alpha, so the saved image has an opaque
                         // background.
                         Bitmap bitmap = new Bitmap(newW, newH, PixelFormat.Format24bppRgb);
-                        Graphics graphs = Graphics.FromImage(bitmap);
-                        graphs.DrawImage(temp, new System.Drawing.Rectangle(0, 0, newW, newH), new System.Drawing.Rectangle(0, (zedControl1.Height - newH) / 2, newW, newH), System.Drawing.GraphicsUnit.Pixel);
+                        Graphics graphics = Graphics.FromImage(bitmap);
+                        graphics.DrawImage(temp, new System.Drawing.Rectangle(0, 0, newW, newH), new System.Drawing.Rectangle(0, (zedControl1.Height - newH) / 2, newW, newH), System.Drawing.GraphicsUnit.Pixel);
 
-                        graphs.Dispose();
+                        graphics.Dispose();
                         bitmap.Save(saveFileDialog.FileName);
                         bitmap.Dispose();
 
@@ -574,10 +574,10 @@ namespace Multimeter
                         zedControl1.DrawToBitmap(temp, new System.Drawing.Rectangle(0, 0, zedControl1.Width, zedControl1.Height));
 
                         Bitmap bitmap = new Bitmap(newW, newH, PixelFormat.Format24bppRgb);
-                        Graphics graphs = Graphics.FromImage(bitmap);
-                        graphs.DrawImage(temp, new System.Drawing.Rectangle(0, 0, newW, newH), new System.Drawing.Rectangle((zedControl1.Width - newW) / 2, 0, newW, newH), System.Drawing.GraphicsUnit.Pixel);
+                        Graphics graphics = Graphics.FromImage(bitmap);
+                        graphics.DrawImage(temp, new System.Drawing.Rectangle(0, 0, newW, newH), new System.Drawing.Rectangle((zedControl1.Width - newW) / 2, 0, newW, newH), System.Drawing.GraphicsUnit.Pixel);
 
-                        graphs.Dispose();
+                        graphics.Dispose();
                         bitmap.Save(saveFileDialog.FileName);
                         bitmap.Dispose();
                     }

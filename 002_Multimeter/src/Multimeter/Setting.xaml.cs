@@ -66,7 +66,7 @@ namespace Multimeter
             xmlCon.WriteConfig("SamplingRateSec", txtSampleSec.Text);
             xmlCon.WriteConfig("SamplingTimeH", txtDurationH.Text);
             xmlCon.WriteConfig("SamplingTimeMin", txtDurationMin.Text);
-            string sVersion = System.Windows.Forms.Application.ProductVersion.ToString();
+            string sVersion = System.Windows.Forms.Application.ProductVersion;
             xmlCon.WriteConfig("Version", sVersion);
             if (btnSampleMode1.IsChecked == true)
             {
@@ -86,17 +86,17 @@ namespace Multimeter
         /// </summary>
         private void TextBox_TextChanged(object sender, TextChangedEventArgs e)
         {
-            TextBox _textBox = sender as TextBox;
-            _textBox.Text = Regex.Replace(_textBox.Text, "[^0-9]", "");
-            if (_textBox.Text == "") _textBox.Text = "0";
-            int i = int.Parse(_textBox.Text);
-            _textBox.Text = i.ToString();
+            TextBox textBox = sender as TextBox;
+            textBox.Text = Regex.Replace(textBox.Text, "[^0-9]", "");
+            if (textBox.Text == "") textBox.Text = "0";
+            int i = int.Parse(textBox.Text);
+            textBox.Text = i.ToString();
 
             // Drops the last digit while the value exceeds 59. Typing 7 after 6 gives "67", which
             // becomes "6".
             if (i > 59)
             {
-                _textBox.Text = _textBox.Text.Substring(0, _textBox.Text.Length - 1);
+                textBox.Text = textBox.Text.Substring(0, textBox.Text.Length - 1);
             }
             if (i == 0)
             {
@@ -104,11 +104,11 @@ namespace Multimeter
                 // neither the duration nor the interval can be zero.
                 if (this.IsLoaded)
                 {
-                    if ((_textBox.Name == txtDurationMin.Name || _textBox.Name == txtDurationH.Name) && int.Parse(txtDurationH.Text) == 0 && int.Parse(txtDurationMin.Text) == 0)
+                    if ((textBox.Name == txtDurationMin.Name || textBox.Name == txtDurationH.Name) && int.Parse(txtDurationH.Text) == 0 && int.Parse(txtDurationMin.Text) == 0)
                     {
                         txtDurationMin.Text = "1";
                     }
-                    if ((_textBox.Name == txtSampleSec.Name || _textBox.Name == txtSampleMin.Name) && int.Parse(txtSampleMin.Text) == 0 && int.Parse(txtSampleSec.Text) == 0)
+                    if ((textBox.Name == txtSampleSec.Name || textBox.Name == txtSampleMin.Name) && int.Parse(txtSampleMin.Text) == 0 && int.Parse(txtSampleSec.Text) == 0)
                     {
                         txtSampleSec.Text = "1";
                     }
@@ -116,8 +116,7 @@ namespace Multimeter
             }
             // Rewriting Text moves the caret, so it goes back to the end to let typing keep
             // appending.
-            _textBox.SelectionStart = _textBox.Text.Length;
-            _textBox.SelectionStart = _textBox.Text.Length;
+            textBox.SelectionStart = textBox.Text.Length;
 
 
         }

@@ -33,18 +33,17 @@ namespace Multimeter
         public static DateTime ConvertStringToDateTime(string timeStamp)
         {
             // long.Parse throws on empty or non-numeric text.
-            return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds((double)long.Parse(timeStamp)).ToLocalTime();
+            return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds(long.Parse(timeStamp)).ToLocalTime();
         }
 
         /// <summary>
         /// 时间戳转换为时间
         /// </summary>
-        /// <param name="curSeconds"></param>
+        /// <param name="milliseconds"></param>
         /// <returns></returns>
-        public static DateTime GetDateTimeFrom1970Ticks(long curSeconds)
+        public static DateTime GetDateTimeFrom1970Ticks(long milliseconds)
         {
-            // curSeconds is added as milliseconds.
-            return TimeZone.CurrentTimeZone.ToLocalTime(new DateTime(1970, 1, 1)).AddMilliseconds(curSeconds);
+            return TimeZone.CurrentTimeZone.ToLocalTime(new DateTime(1970, 1, 1)).AddMilliseconds(milliseconds);
         }
     }
 }

@@ -42,19 +42,19 @@ namespace Multimeter
         /// 设置万用表时间
         /// </summary>
         /// <returns></returns>
-        public static byte[] SetDataTime(DateTime time)
+        public static byte[] SetDateTime(DateTime time)
         {
             // Only the last two digits of the year are sent. For example, 2024 % 1000 = 24, and 24
             // % 100 = 24.
             byte year = (byte)(time.Year % 1000 % 100);
-            byte mouth = (byte)(time.Month);
-            byte day = (byte)(time.Day);
-            byte hour = (byte)(time.Hour);
-            byte minute = (byte)(time.Minute);
-            byte second = (byte)(time.Second);
+            byte month = (byte)time.Month;
+            byte day = (byte)time.Day;
+            byte hour = (byte)time.Hour;
+            byte minute = (byte)time.Minute;
+            byte second = (byte)time.Second;
             // After 0x3D the frame carries year, month, day, hour, minute and second, one byte
             // each and in that order.
-            byte[] data = new byte[] { 0xD5, 0x06, 0x07, 0x00, 0x00, 0x00, 0x3D, year, mouth, day, hour, minute, second, 0x0D };
+            byte[] data = new byte[] { 0xD5, 0x06, 0x07, 0x00, 0x00, 0x00, 0x3D, year, month, day, hour, minute, second, 0x0D };
             return data;
         }
         /// <summary>

@@ -43,8 +43,7 @@ namespace Multimeter
         public XmlNode FindNode(string xPath)
         {
             // Returns null when nothing matches.
-            XmlNode FindNode = this.SelectSingleNode(xPath);
-            return FindNode;
+            return this.SelectSingleNode(xPath);
         }
 
         /// <summary>
@@ -68,8 +67,7 @@ namespace Multimeter
         {
             // Returns the children of the first match only; no match throws
             // NullReferenceException.
-            XmlNodeList NodeList = this.SelectSingleNode(xPath).ChildNodes;
-            return NodeList;
+            return this.SelectSingleNode(xPath).ChildNodes;
         }
     }
 }

@@ -60,9 +60,9 @@ namespace Multimeter
                 // Every child of appSettings must be an element; any other node type fails the
                 // cast.
                 XmlElement ele = (XmlElement)xn;
-                string a = ele.GetAttribute("key");
+                string elementKey = ele.GetAttribute("key");
                 // Only the first element with this key is updated.
-                if (a == key)
+                if (elementKey == key)
                 {
                     ele.SetAttribute("value", value);
                     isModified = true;
@@ -90,11 +90,10 @@ namespace Multimeter
             foreach (XmlNode xn in configXmlList)
             {
                 XmlElement ele = (XmlElement)xn;
-                string a = ele.GetAttribute("key");
-                if (a == key)
+                string elementKey = ele.GetAttribute("key");
+                if (elementKey == key)
                 {
-                    string value = ele.GetAttribute("value");
-                    return value;
+                    return ele.GetAttribute("value");
                 }
 
             }
@@ -173,8 +172,8 @@ namespace Multimeter
             foreach (XmlNode xn in configXmlList)
             {
                 XmlElement ele = (XmlElement)xn;
-                string a = ele.GetAttribute("key");
-                if (a == key)
+                string elementKey = ele.GetAttribute("key");
+                if (elementKey == key)
                 {
                     return true;
                 }
@@ -193,7 +192,7 @@ namespace Multimeter
             // The folder must exist before any file inside it is saved.
             if (!Directory.Exists(ConfigPath))
             {
-                DirectoryInfo info = Directory.CreateDirectory(ConfigPath);
+                Directory.CreateDirectory(ConfigPath);
             }
             if (!IsExist())
             {
@@ -253,9 +252,9 @@ namespace Multimeter
             string appVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString();// local version
 
             // Compared part by part as numbers; a missing or unreadable stored version counts as
-            // older, as the empty string did.
+            // older.
             Version.TryParse(xmlVersion, out Version oldVersion);
-            return (new Version(appVersion).CompareTo(oldVersion) > 0) ? true : false;
+            return new Version(appVersion).CompareTo(oldVersion) > 0;
         }
     }
 }
