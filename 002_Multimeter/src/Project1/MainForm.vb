@@ -180,9 +180,9 @@ Public Class MainForm
                 Next
 
                 fs.Close()
-                ' Equals HistSize-1, so the next index wraps to 0 and drawing and saving start at
-                ' the first record read.
-                Histpointer = 499
+                ' The last slot, so the next index wraps to 0 and drawing and saving start at the
+                ' first record read.
+                Histpointer = HistSize - 1
                 FillAnzeigen()
             Catch
                 MsgBox("Lesefehler", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical, "Fehler")
@@ -292,7 +292,7 @@ Public Class MainForm
                 pointer = Histpointer
                 ' Starts one slot after the newest sample, so records are written oldest first,
                 ' the order B_Load expects.
-                For cnt = 0 To 499
+                For cnt = 0 To HistSize - 1
                     pointer = pointer + 1
                     If pointer = HistSize Then pointer = 0
                     ADbyte1 = UH(pointer) \ 256
@@ -449,7 +449,7 @@ Public Class MainForm
 
             ' The device stores each slope as two bytes, high first, and each offset as one byte
             ' minus 1. Example: bytes 1, 45, 1 give VLStg = 301, VLOff = 0. The order here is VL,
-            ' VH, IL, IH, not the VH, VL, IH, IH order of the file header.
+            ' VH, IL, IH, not the VH, VL, IH, IL order of the file header.
             VLStg = returnstr(0) * 256 + returnstr(1)
             VLOff = returnstr(2) - 1
             VHStg = returnstr(3) * 256 + returnstr(4)
@@ -621,9 +621,7 @@ Public Class MainForm
         Dim enc As Encoding = System.Text.Encoding.Default
         rvmsg = enc.GetBytes(inputstr) ' ASCII-Hex Darstellung je ein Byte
         Dim cnt As Byte
-        Dim tmpfloat As Double
         Dim tmpint As Int32
-        Dim tmpbyte As Byte
         Dim tmpuh As Double
         Dim tmpul As Double
         Dim tmpih As Double
@@ -636,9 +634,8 @@ Public Class MainForm
         ' get the oldest sample first.
         If Histpointer = HistSize Then Histpointer = 0
         Filtpointer = Filtpointer + 1
-        ' The ring wraps at 20 = MaxFilt+1. This literal, the 19 used below and the size of the
-        ' UHf..ILf arrays must stay in step.
-        If Filtpointer = 20 Then Filtpointer = 0
+        ' The ring holds MaxFilt+1 slots, as the UHf..ILf arrays do.
+        If Filtpointer = MaxFilt + 1 Then Filtpointer = 0
 
         UHf(Filtpointer) = rvmsg(0) * 256 + rvmsg(1)
         ULf(Filtpointer) = rvmsg(2) * 256 + rvmsg(3)
@@ -660,7 +657,7 @@ Public Class MainForm
             ' by 4. Right after start, slots not yet filled still hold older or zero values.
             For cnt = 1 To filtsize
                 tmpint = tmpint - 1
-                If tmpint < 0 Then tmpint = 19
+                If tmpint < 0 Then tmpint = MaxFilt
                 tmpuh = tmpuh + UHf(tmpint)
                 tmpul = tmpul + ULf(tmpint)
                 tmpih = tmpih + IHf(tmpint)
@@ -747,28 +744,27 @@ Public Class MainForm
 
     ''' <summary>
     ''' Converts the 500 stored samples, oldest first, into volts, amps, ohms and watts. The newest
-    ''' value ends up at index histsize-1, which the labels show.
+    ''' value ends up at index HistSize-1, which the labels show.
     ''' </summary>
     Private Sub FillAnzeigen()
-        Dim U_Werte(histsize) As Double
-        Dim I_Werte(histsize) As Double
-        Dim R_Werte(histsize) As Double
-        Dim P_Werte(histsize) As Double
+        Dim U_Werte(HistSize) As Double
+        Dim I_Werte(HistSize) As Double
+        Dim R_Werte(HistSize) As Double
+        Dim P_Werte(HistSize) As Double
         Dim U_max, U_min, I_max, I_min, R_max, R_min As Double
         Dim P_max, P_min As Double
-        Dim i, liy, reax, reay, temp, x, y As Integer
+        Dim i, reax, reay, temp, x, y As Integer
         Dim bmp_U As Bitmap
         Dim bmp_I As Bitmap
         Dim bmp_R As Bitmap
         Dim bmp_P As Bitmap
         Dim pen_main As System.Drawing.Pen
-        Dim pen_mark As System.Drawing.Pen
         Dim factor As Double
 
         ' Errechnet die Messwerte
         temp = Histpointer
-        For i = 0 To histsize - 1
-            temp = temp + 1 : If temp = histsize Then temp = 0
+        For i = 0 To HistSize - 1
+            temp = temp + 1 : If temp = HistSize Then temp = 0
             ' Example with VHStg 2255, VHOff -1: UH = 1000 gives (1000*2255/256 - 1)/200 = 44.04
             ' V.
             U_Werte(i) = ((UH(temp) * VHStg) / 256 + VHOff) / 2 / 100
@@ -799,17 +795,16 @@ Public Class MainForm
             If P_Werte(i) < P_min Or i = 0 Then P_min = P_Werte(i)
         Next
 
-        L_U.Text = U_Werte(histsize - 1).ToString("F2")
-        L_I.Text = I_Werte(histsize - 1).ToString("F3")
-        L_R.Text = R_Werte(histsize - 1).ToString("F3")
-        L_P.Text = P_Werte(histsize - 1).ToString("F3")
+        L_U.Text = U_Werte(HistSize - 1).ToString("F2")
+        L_I.Text = I_Werte(HistSize - 1).ToString("F3")
+        L_R.Text = R_Werte(HistSize - 1).ToString("F3")
+        L_P.Text = P_Werte(HistSize - 1).ToString("F3")
 
         ' The Bitmap and colors we'll need to draw
         bmp_U = New Bitmap(P_U.Width, P_U.Height)
         bmp_I = New Bitmap(P_I.Width, P_I.Height)
         bmp_R = New Bitmap(P_R.Width, P_R.Height)
         bmp_P = New Bitmap(P_P.Width, P_P.Height)
-        pen_mark = New System.Drawing.Pen(Drawing.Color.Gray, 1)
         pen_main = New System.Drawing.Pen(Drawing.Color.Red, 1)
 
         ' Draw U
@@ -822,12 +817,12 @@ Public Class MainForm
             If factor > P_U.Height / (1) Then factor = P_U.Height / (1)
             reax = 0
             reay = P_U.Height - (5 + CInt(((U_Werte(0) - U_min) * factor)))
-            For i = 1 To histsize - 1
+            For i = 1 To HistSize - 1
                 ' With the width set to AnzWidth = 500, each sample takes one pixel.
-                liy = CInt((i / histsize) * P_U.Width)
+                x = CInt((i / HistSize) * P_U.Width)
                 y = P_U.Height - (5 + CInt(((U_Werte(i) - U_min) * factor)))
-                gr.DrawLine(pen_main, reax, reay, liy, y)
-                reax = liy : reay = y
+                gr.DrawLine(pen_main, reax, reay, x, y)
+                reax = x : reay = y
             Next
         End Using
         If P_U.Image IsNot Nothing Then P_U.Image.Dispose()
@@ -841,11 +836,11 @@ Public Class MainForm
             If factor > P_I.Height / (0.1) Then factor = P_I.Height / (0.1)
             reax = 0
             reay = P_I.Height - (5 + CInt(((I_Werte(0) - I_min) * factor)))
-            For i = 1 To histsize - 1
-                liy = CInt((i / histsize) * P_I.Width)
+            For i = 1 To HistSize - 1
+                x = CInt((i / HistSize) * P_I.Width)
                 y = P_I.Height - (5 + CInt(((I_Werte(i) - I_min) * factor)))
-                gr.DrawLine(pen_main, reax, reay, liy, y)
-                reax = liy : reay = y
+                gr.DrawLine(pen_main, reax, reay, x, y)
+                reax = x : reay = y
             Next
         End Using
         If P_I.Image IsNot Nothing Then P_I.Image.Dispose()
@@ -859,11 +854,11 @@ Public Class MainForm
             If factor > P_R.Height / (1) Then factor = P_R.Height / (1)
             reax = 0
             reay = P_R.Height - (5 + CInt(((R_Werte(0) - R_min) * factor)))
-            For i = 1 To histsize - 1
-                liy = CInt((i / histsize) * P_R.Width)
+            For i = 1 To HistSize - 1
+                x = CInt((i / HistSize) * P_R.Width)
                 y = P_R.Height - (5 + CInt(((R_Werte(i) - R_min) * factor)))
-                gr.DrawLine(pen_main, reax, reay, liy, y)
-                reax = liy : reay = y
+                gr.DrawLine(pen_main, reax, reay, x, y)
+                reax = x : reay = y
             Next
         End Using
         If P_R.Image IsNot Nothing Then P_R.Image.Dispose()
@@ -877,28 +872,25 @@ Public Class MainForm
             If factor > P_P.Height / (0.1) Then factor = P_P.Height / (0.1)
             reax = 0
             reay = P_P.Height - (5 + CInt(((P_Werte(0) - P_min) * factor)))
-            For i = 1 To histsize - 1
-                liy = CInt((i / histsize) * P_P.Width)
+            For i = 1 To HistSize - 1
+                x = CInt((i / HistSize) * P_P.Width)
                 y = P_P.Height - (5 + CInt(((P_Werte(i) - P_min) * factor)))
-                gr.DrawLine(pen_main, reax, reay, liy, y)
-                reax = liy : reay = y
+                gr.DrawLine(pen_main, reax, reay, x, y)
+                reax = x : reay = y
             Next
         End Using
         If P_P.Image IsNot Nothing Then P_P.Image.Dispose()
         P_P.Image = bmp_P
         pen_main.Dispose()
-        pen_mark.Dispose()
     End Sub
 
     Private Sub FillCalibrate()
-        Const calpicsize As Integer = 100
-        Dim calwerte(calpicsize) As UInt16
+        Dim calwerte(CalSize) As UInt16
         Dim calmax, calmin As UInt16
-        Dim cnt1, reax, reay, liy As Integer
+        Dim cnt1, reax, reay, x As Integer
         Dim factor As Double
         Dim bmp_cal As Bitmap
         Dim pen_main As System.Drawing.Pen
-        Dim pen_mark As System.Drawing.Pen
         Dim pointer As Integer
 
         ' Starts CalSize slots before the newest, so the loop covers the last CalSize samples
@@ -907,7 +899,7 @@ Public Class MainForm
         If pointer < 0 Then pointer = pointer + HistSize
 
         ' Umformen der gesammelten Messwerte auf Pufferbasis
-        For cnt1 = 0 To calpicsize - 1
+        For cnt1 = 0 To CalSize - 1
             pointer = pointer + 1 : If pointer = HistSize Then pointer = 0
             ' CalWert selects the channel: 0 UH, 1 UL, 2 IH, any other value IL.
             If CalWert = 0 Then
@@ -925,7 +917,6 @@ Public Class MainForm
 
         ' The Bitmap and colors we'll need to draw
         bmp_cal = New Bitmap(Kalibrierung.P_Cal.Width, Kalibrierung.P_Cal.Height)
-        pen_mark = New System.Drawing.Pen(Drawing.Color.Gray, 1)
         pen_main = New System.Drawing.Pen(Drawing.Color.Red, 1)
 
         ' Draw Calibration
@@ -939,17 +930,16 @@ Public Class MainForm
             If factor > Kalibrierung.P_Cal.Height / (25) Then factor = Kalibrierung.P_Cal.Height / (25)
             reax = 0
             reay = Kalibrierung.P_Cal.Height - (5 + CInt(((calwerte(0) - calmin) * factor)))
-            For cnt1 = 1 To calpicsize - 1
-                liy = CInt((cnt1 / calpicsize) * Kalibrierung.P_Cal.Width)
+            For cnt1 = 1 To CalSize - 1
+                x = CInt((cnt1 / CalSize) * Kalibrierung.P_Cal.Width)
                 Dim y As Integer = Kalibrierung.P_Cal.Height - (5 + CInt(((calwerte(cnt1) - calmin) * factor)))
-                gr.DrawLine(pen_main, reax, reay, liy, y)
-                reax = liy : reay = y
+                gr.DrawLine(pen_main, reax, reay, x, y)
+                reax = x : reay = y
             Next
         End Using
         If Kalibrierung.P_Cal.Image IsNot Nothing Then Kalibrierung.P_Cal.Image.Dispose()
         Kalibrierung.P_Cal.Image = bmp_cal
         pen_main.Dispose()
-        pen_mark.Dispose()
     End Sub
 
     ''' <summary>
@@ -958,8 +948,7 @@ Public Class MainForm
     ''' </summary>
     Public Function CalcAvgAD() As Double
         ' Berechnet den Mittelwert der letzten CalSize AD-Wandlerwerte
-        Dim cnt1, cnt2, tmp, tmp2 As Integer
-        Dim result As Double
+        Dim cnt1, tmp, tmp2 As Integer
 
         tmp = Histpointer - CalSize
         If tmp < 0 Then tmp = tmp + HistSize
@@ -976,11 +965,8 @@ Public Class MainForm
             Else
                 tmp2 = tmp2 + IL(tmp)
             End If
-            cnt2 = cnt2 + 1
         Next
-        result = tmp2 / CalSize
-
-        CalcAvgAD = result
+        CalcAvgAD = tmp2 / CalSize
     End Function
 
 End Class
