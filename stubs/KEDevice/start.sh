@@ -1,6 +1,6 @@
 #!/bin/sh
 # Starts the device stand-in on a socat pty pair, building it first if needed. The program's end
-# of the pair is $KE_PORT (default /tmp/ke-port; 002_Multimeter/ke.sh then sets MSCOMM_PORT to it),
+# of the pair is $KE_PORT (default /tmp/ke-port; Multimeter/ke.sh then sets MSCOMM_PORT to it),
 # the device's end $KE_PORT.dev. Type "U 12.5" or "I 0.3" to change the simulated voltage or
 # current; Ctrl-C ends both.
 cd "$(dirname "$0")" || exit 1

@@ -2,7 +2,7 @@
 # Builds and runs the KE Multimeter's tests under Mono and Xvfb, in the German Windows-1252 locale. They
 # start the program, socat pty pairs and the device stand-in themselves. Exits non-zero on failure.
 cd "$(dirname "$0")" || exit 1
-. ../../002_Multimeter/ke-locale.sh
+. ../../Multimeter/ke-locale.sh
 dotnet build -nologo -v q KEMultimeter.Tests.vbproj || exit 1
 runner=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 log=${TMPDIR:-/tmp}/ke-tests.log

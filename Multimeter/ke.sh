@@ -1,6 +1,6 @@
 #!/bin/sh
 # Starts the KE Multimeter (Visual Basic WinForms) under Mono, building it first if needed.
-# Needs a display (under Xvfb: xvfb-run -a sh 002_Multimeter/ke.sh). For a serial port, start the
+# Needs a display (under Xvfb: xvfb-run -a sh Multimeter/ke.sh). For a serial port, start the
 # device stand-in first (stubs/KEDevice/start.sh): MSCOMM_PORT then defaults to its pty ($KE_PORT).
 cd "$(dirname "$0")" || exit 1
 . ./ke-locale.sh
